@@ -817,6 +817,401 @@ Partial Public Class CyteDexClass
     End Function
 
     ''' <summary>
+    ''' Reads the fiscalization data in the order of stRetornoObtenerDatosFiscalizacion: the
+    ''' taxpayer's name, address, RUC and DV, trade name, the distributor's name, RUC and DV, then
+    ''' rates 1 to 4.
+    ''' </summary>
+    Public Function ObtenerDatosFiscalizacion() As UInt32
+
+        Dim lRet As UInt32
+        Dim lFieldLength As UInt32
+        Dim sAnswer As String
+        Dim sData As String = "&"
+        Dim pError As Exception
+
+        '----------------------------------------------
+
+        PurgeMessage()
+
+        lRet = AddMessageField(sData, 1)
+
+        SendSerialMessage()
+
+        Do
+            lRet = GetCommunicationState()
+        Loop While (lRet = IDLE)
+
+        lRet = GetLastCommError()
+
+        If lRet = SUCCESS Then
+
+            sAnswer = Space(150)
+
+            lRet = GetMessageField(sAnswer, lFieldLength, 1)
+            pRetornoObtenerDatosFiscalizacion.sRazonSocialContribuyente = Mid(sAnswer, 1, CInt(lFieldLength))
+
+            lRet = GetMessageField(sAnswer, lFieldLength, 2)
+            pRetornoObtenerDatosFiscalizacion.sDireccionFiscalContribuyente = Mid(sAnswer, 1, CInt(lFieldLength))
+
+            lRet = GetMessageField(sAnswer, lFieldLength, 3)
+            pRetornoObtenerDatosFiscalizacion.sRucContribuyente = Mid(sAnswer, 1, CInt(lFieldLength))
+
+            lRet = GetMessageField(sAnswer, lFieldLength, 4)
+            If lFieldLength > 0 Then
+                Try
+                    pRetornoObtenerDatosFiscalizacion.usDvContribuyente = CUShort(CShort(Mid(sAnswer, 1, CInt(lFieldLength))))
+                Catch pError
+                    pRetornoObtenerDatosFiscalizacion.usDvContribuyente = 0
+                End Try
+            End If
+
+            lRet = GetMessageField(sAnswer, lFieldLength, 5)
+            pRetornoObtenerDatosFiscalizacion.sNombreComercial = Mid(sAnswer, 1, CInt(lFieldLength))
+
+            lRet = GetMessageField(sAnswer, lFieldLength, 6)
+            pRetornoObtenerDatosFiscalizacion.sRazonSocialDistribuidor = Mid(sAnswer, 1, CInt(lFieldLength))
+
+            lRet = GetMessageField(sAnswer, lFieldLength, 7)
+            pRetornoObtenerDatosFiscalizacion.sRucDistribuidor = Mid(sAnswer, 1, CInt(lFieldLength))
+
+            lRet = GetMessageField(sAnswer, lFieldLength, 8)
+            If lFieldLength > 0 Then
+                Try
+                    pRetornoObtenerDatosFiscalizacion.usDvDistribuidor = CUShort(CShort(Mid(sAnswer, 1, CInt(lFieldLength))))
+                Catch pError
+                    pRetornoObtenerDatosFiscalizacion.usDvDistribuidor = 0
+                End Try
+            End If
+
+            lRet = GetMessageField(sAnswer, lFieldLength, 9)
+            If lFieldLength > 0 Then
+                Try
+                    pRetornoObtenerDatosFiscalizacion.usTasa1 = CUShort(CShort(Mid(sAnswer, 1, CInt(lFieldLength))))
+                Catch pError
+                    pRetornoObtenerDatosFiscalizacion.usTasa1 = 0
+                End Try
+            End If
+
+            lRet = GetMessageField(sAnswer, lFieldLength, 10)
+            If lFieldLength > 0 Then
+                Try
+                    pRetornoObtenerDatosFiscalizacion.usTasa2 = CUShort(CShort(Mid(sAnswer, 1, CInt(lFieldLength))))
+                Catch pError
+                    pRetornoObtenerDatosFiscalizacion.usTasa2 = 0
+                End Try
+            End If
+
+            lRet = GetMessageField(sAnswer, lFieldLength, 11)
+            If lFieldLength > 0 Then
+                Try
+                    pRetornoObtenerDatosFiscalizacion.usTasa3 = CUShort(CShort(Mid(sAnswer, 1, CInt(lFieldLength))))
+                Catch pError
+                    pRetornoObtenerDatosFiscalizacion.usTasa3 = 0
+                End Try
+            End If
+
+            lRet = GetMessageField(sAnswer, lFieldLength, 12)
+            If lFieldLength > 0 Then
+                Try
+                    pRetornoObtenerDatosFiscalizacion.usTasa4 = CUShort(CShort(Mid(sAnswer, 1, CInt(lFieldLength))))
+                Catch pError
+                    pRetornoObtenerDatosFiscalizacion.usTasa4 = 0
+                End Try
+            End If
+
+            lRet = SUCCESS
+        End If
+
+        Return lRet
+
+    End Function
+
+    ''' <summary>
+    ''' Header line usNumeroLinea (vLinea_1 to vLinea_6) takes the text sTexto.
+    ''' </summary>
+    Public Function ConfigurarLineasEncabezado(ByVal usNumeroLinea As UInt16, ByVal sTexto As String) As UInt32
+        Dim lRet As UInt32
+        Dim sField As String
+
+        'Comando
+
+        PurgeMessage()
+        sField = "'"
+        lRet = AddMessageField(sField, 1)
+
+        'Linea
+        sField = usNumeroLinea.ToString
+        lRet = AddMessageField(sField, CUInt(Len(sField)))
+
+        'Texto
+        lRet = AddMessageField(sTexto, CUInt(Len(sTexto)))
+
+        'Enviar mensaje
+        SendSerialMessage()
+        Do
+            lRet = GetCommunicationState()
+        Loop While (lRet = IDLE)
+
+        Return GetLastCommError()
+    End Function
+
+    ''' <summary>
+    ''' Reads header line usNumeroLinea into RetornoObtenerLineasEncabezado.
+    ''' </summary>
+    Public Function ObtenerLineasEncabezado(ByVal usNumeroLinea As UInt16) As UInt32
+
+        Dim lRet As UInt32
+        Dim lFieldLength As UInt32
+        Dim sAnswer As String
+        Dim sData As String = "("
+
+        '-------------------------------
+        PurgeMessage()
+        lRet = AddMessageField(sData, 1)
+
+        sData = usNumeroLinea.ToString
+        lRet = AddMessageField(sData, CUInt(Len(sData)))
+
+        SendSerialMessage()
+
+        Do
+            lRet = GetCommunicationState()
+        Loop While (lRet = IDLE)
+
+        lRet = GetLastCommError()
+
+        If lRet = SUCCESS Then
+
+            sAnswer = Space(150)
+
+            lRet = GetMessageField(sAnswer, lFieldLength, 1)
+            pRetornoObtenerLineasEncabezado.sLinea = Mid(sAnswer, 1, CInt(lFieldLength))
+
+            lRet = SUCCESS
+        End If
+
+        Return lRet
+
+    End Function
+
+    ''' <summary>
+    ''' Trailer line usNumeroLinea (vLinea_1 to vLinea_6) takes the text sTexto.
+    ''' </summary>
+    Public Function ConfigurarLineasCola(ByVal usNumeroLinea As UInt16, ByVal sTexto As String) As UInt32
+        Dim lRet As UInt32
+        Dim sField As String
+
+        'Comando
+
+        PurgeMessage()
+        sField = ")"
+        lRet = AddMessageField(sField, 1)
+
+        'Linea
+        sField = usNumeroLinea.ToString
+        lRet = AddMessageField(sField, CUInt(Len(sField)))
+
+        'Texto
+        lRet = AddMessageField(sTexto, CUInt(Len(sTexto)))
+
+        'Enviar mensaje
+        SendSerialMessage()
+        Do
+            lRet = GetCommunicationState()
+        Loop While (lRet = IDLE)
+
+        Return GetLastCommError()
+    End Function
+
+    ''' <summary>
+    ''' Reads trailer line usNumeroLinea into RetornoObtenerLineasCola.
+    ''' </summary>
+    Public Function ObtenerLineasCola(ByVal usNumeroLinea As UInt16) As UInt32
+
+        Dim lRet As UInt32
+        Dim lFieldLength As UInt32
+        Dim sAnswer As String
+        Dim sData As String = "*"
+
+        '-------------------------------
+        PurgeMessage()
+        lRet = AddMessageField(sData, 1)
+
+        sData = usNumeroLinea.ToString
+        lRet = AddMessageField(sData, CUInt(Len(sData)))
+
+        SendSerialMessage()
+
+        Do
+            lRet = GetCommunicationState()
+        Loop While (lRet = IDLE)
+
+        lRet = GetLastCommError()
+
+        If lRet = SUCCESS Then
+
+            sAnswer = Space(150)
+
+            lRet = GetMessageField(sAnswer, lFieldLength, 1)
+            pRetornoObtenerLineasCola.sLinea = Mid(sAnswer, 1, CInt(lFieldLength))
+
+            lRet = SUCCESS
+        End If
+
+        Return lRet
+
+    End Function
+
+    ''' <summary>
+    ''' Sends the font and the carriage width, and reads back both as the printer keeps them.
+    ''' </summary>
+    Public Function ConfigurarFuente(ByVal bFuente As Byte, ByVal bAnchoCarro As Byte) As UInt32
+
+        Dim lRet As UInt32
+        Dim lFieldLength As UInt32
+        Dim sAnswer As String
+        Dim sData As String = "+"
+        Dim pError As Exception
+
+        '-------------------------------
+        PurgeMessage()
+        lRet = AddMessageField(sData, 1)
+
+        sData = bFuente.ToString
+        lRet = AddMessageField(sData, CUInt(Len(sData)))
+
+        sData = bAnchoCarro.ToString
+        lRet = AddMessageField(sData, CUInt(Len(sData)))
+
+        SendSerialMessage()
+
+        Do
+            lRet = GetCommunicationState()
+        Loop While (lRet = IDLE)
+
+        lRet = GetLastCommError()
+
+        If lRet = SUCCESS Then
+
+            sAnswer = Space(20)
+
+            lRet = GetMessageField(sAnswer, lFieldLength, 1)
+            If lFieldLength > 0 Then
+                Try
+                    pRetornoConfigFuente.bFuente = CByte(Mid(sAnswer, 1, CInt(lFieldLength)))
+                Catch pError
+                    pRetornoConfigFuente.bFuente = 0
+                End Try
+            End If
+
+            lRet = GetMessageField(sAnswer, lFieldLength, 2)
+            If lFieldLength > 0 Then
+                Try
+                    pRetornoConfigFuente.bAnchoCarro = CByte(Mid(sAnswer, 1, CInt(lFieldLength)))
+                Catch pError
+                    pRetornoConfigFuente.bAnchoCarro = 0
+                End Try
+            End If
+
+            lRet = SUCCESS
+        End If
+
+        Return lRet
+
+    End Function
+
+    ''' <summary>
+    ''' Reads the state word of the printing mechanism into RetornoObtenerEstadoMecanismo.
+    ''' </summary>
+    Public Function ObtenerEstadoMecanismo() As UInt32
+
+        Dim lRet As UInt32
+        Dim lFieldLength As UInt32
+        Dim sAnswer As String
+        Dim sData As String = "-"
+        Dim pError As Exception
+
+        '-------------------------------
+        PurgeMessage()
+        lRet = AddMessageField(sData, 1)
+
+        SendSerialMessage()
+
+        Do
+            lRet = GetCommunicationState()
+        Loop While (lRet = IDLE)
+
+        lRet = GetLastCommError()
+
+        If lRet = SUCCESS Then
+
+            sAnswer = Space(20)
+
+            lRet = GetMessageField(sAnswer, lFieldLength, 1)
+            If lFieldLength > 0 Then
+                Try
+                    pRetornoObtenerEstadoMecanismo.usEstadoMecanismo = CUShort(Mid(sAnswer, 1, CInt(lFieldLength)))
+                Catch pError
+                    pRetornoObtenerEstadoMecanismo.usEstadoMecanismo = 0
+                End Try
+            End If
+
+            lRet = SUCCESS
+        End If
+
+        Return lRet
+
+    End Function
+
+    ''' <summary>
+    ''' Feeds usLineas blank lines.
+    ''' </summary>
+    Public Function AvanzarPapel(ByVal usLineas As UInt16) As UInt32
+        Dim lRet As UInt32
+        Dim sField As String
+
+        PurgeMessage()
+        sField = "."
+        lRet = AddMessageField(sField, 1)
+
+        'Lineas
+        sField = usLineas.ToString
+        lRet = AddMessageField(sField, CUInt(Len(sField)))
+
+        'Enviar mensaje
+        SendSerialMessage()
+        Do
+            lRet = GetCommunicationState()
+        Loop While (lRet = IDLE)
+
+        Return GetLastCommError()
+    End Function
+
+    ''' <summary>
+    ''' Opens drawer bCajon (vCajon_1 or vCajon_2).
+    ''' </summary>
+    Public Function AbrirCajonDinero(ByVal bCajon As Byte) As UInt32
+        Dim lRet As UInt32
+        Dim sField As String
+
+        PurgeMessage()
+        sField = "/"
+        lRet = AddMessageField(sField, 1)
+
+        'Cajon
+        sField = bCajon.ToString
+        lRet = AddMessageField(sField, 1)
+
+        'Enviar mensaje
+        SendSerialMessage()
+        Do
+            lRet = GetCommunicationState()
+        Loop While (lRet = IDLE)
+
+        Return GetLastCommError()
+    End Function
+
+    ''' <summary>
     ''' The message field order differs from the parameter order. It sends RUC, DV, business name,
     ''' fiscal address, trade name, distributor name, distributor RUC, distributor DV, then the five
     ''' rates.
