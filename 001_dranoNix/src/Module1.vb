@@ -7,8 +7,8 @@ Module Module1
 
     Private Const APP_COUNTRY_CODE As String = "591"
 
-    Private sPort As String
-    Private sInFile As String
+    Private sPort As String = ""
+    Private sInFile As String = ""
     ''' <summary>
     ''' A value of 1 makes the program wait for console input before it exits. It is set from
     ''' config.dat, and forced to 0 when arguments are given.
@@ -16,8 +16,8 @@ Module Module1
     Private bDebug As Byte
 
     ''' <summary>
-    ''' This is the base folder holding infiles and outfiles. Only the config.dat branch assigns it,
-    ''' using "." when the fourth line is absent or not a RUTA line.
+    ''' This is the base folder holding infiles and outfiles: "." when started with arguments, and
+    ''' from config.dat's RUTA line otherwise, "." when the fourth line is absent or not a RUTA line.
     ''' </summary>
     Private sRuta As String
 
@@ -59,7 +59,7 @@ Module Module1
             If args.Length = 3 Then
                 Console.WriteLine("Arguments: " & args(1) & " " & args(2))
                 sData = Microsoft.VisualBasic.Trim(args(1).ToString).ToUpper
-                ' A value that does not start with COM is ignored and the port stays unset. The
+                ' A value that does not start with COM is ignored and the port stays empty. The
                 ' same applies to an input file that does not end in .TXT. Both values are
                 ' uppercased, so the answer file name comes out uppercase too.
                 If Mid(sData, 1, 3) = "COM" Then
@@ -70,6 +70,7 @@ Module Module1
                     sInFile = sData
                 End If
                 bDebug = 0
+                sRuta = "."
             Else
                 ' config.dat is read from the current working directory as four lines in fixed
                 ' order: port, input file, debug flag and base path. It is opened before the Try
