@@ -560,9 +560,10 @@ static uint32_t iniciar(char cTipo, int bZ, const char *sDesde, const char *sHas
     }
     cur.tipo = cTipo;
     cur.doc = -1;
-    if (cTipo == 'f' || cTipo == 'a')
-        papel("REPORTE MEMORIA %s %s-%s  %u REGISTROS", bZ ? "FISCAL" : "AUDITORIA", sDesde ? sDesde : "",
-              sHasta ? sHasta : "", cur.n);
+    if ((cTipo == 'f' || cTipo == 'a') && sDesde)
+        papel("REPORTE MEMORIA %s %s-%s  %u REGISTROS", bZ ? "FISCAL" : "AUDITORIA", sDesde, sHasta, cur.n);
+    else if (cTipo == 'f' || cTipo == 'a')
+        papel("REPORTE MEMORIA %s Z %u-%u  %u REGISTROS", bZ ? "FISCAL" : "AUDITORIA", desde, hasta, cur.n);
     r_num(cur.n);
     return OK;
 }
