@@ -165,17 +165,19 @@ static void texto(int i, char *dst, size_t cap)
     dst[n] = 0;
 }
 
-/* Field i as a whole number: digits only, at most nine of them. */
+/* Field i as a whole number: digits only, within 32 bits. */
 static int numero(int i, uint32_t *v)
 {
+    uint64_t n = 0;
     uint32_t k;
 
-    if (i >= nped || ped[i].len == 0 || ped[i].len > 9) return 0;
-    *v = 0;
+    if (i >= nped || ped[i].len == 0 || ped[i].len > 10) return 0;
     for (k = 0; k < ped[i].len; k++) {
         if (ped[i].txt[k] < '0' || ped[i].txt[k] > '9') return 0;
-        *v = *v * 10 + (ped[i].txt[k] - '0');
+        n = n * 10 + (ped[i].txt[k] - '0');
     }
+    if (n > UINT32_MAX) return 0;
+    *v = (uint32_t)n;
     return 1;
 }
 
