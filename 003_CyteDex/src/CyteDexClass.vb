@@ -930,81 +930,41 @@ Partial Public Class CyteDexClass
     ''' Header line usNumeroLinea (vLinea_1 to vLinea_6) takes the text sTexto.
     ''' </summary>
     Public Function ConfigurarLineasEncabezado(ByVal usNumeroLinea As UInt16, ByVal sTexto As String) As UInt32
-        Dim lRet As UInt32
-        Dim sField As String
-
-        'Comando
-
-        PurgeMessage()
-        sField = "'"
-        lRet = AddMessageField(sField, 1)
-
-        'Linea
-        sField = usNumeroLinea.ToString
-        lRet = AddMessageField(sField, CUInt(Len(sField)))
-
-        'Texto
-        lRet = AddMessageField(sTexto, CUInt(Len(sTexto)))
-
-        'Enviar mensaje
-        SendSerialMessage()
-        Do
-            lRet = GetCommunicationState()
-        Loop While (lRet = IDLE)
-
-        Return GetLastCommError()
+        Return ConfigurarLinea("'", usNumeroLinea, sTexto)
     End Function
 
     ''' <summary>
     ''' Reads header line usNumeroLinea into RetornoObtenerLineasEncabezado.
     ''' </summary>
     Public Function ObtenerLineasEncabezado(ByVal usNumeroLinea As UInt16) As UInt32
-
-        Dim lRet As UInt32
-        Dim lFieldLength As UInt32
-        Dim sAnswer As String
-        Dim sData As String = "("
-
-        '-------------------------------
-        PurgeMessage()
-        lRet = AddMessageField(sData, 1)
-
-        sData = usNumeroLinea.ToString
-        lRet = AddMessageField(sData, CUInt(Len(sData)))
-
-        SendSerialMessage()
-
-        Do
-            lRet = GetCommunicationState()
-        Loop While (lRet = IDLE)
-
-        lRet = GetLastCommError()
-
-        If lRet = SUCCESS Then
-
-            sAnswer = Space(150)
-
-            lRet = GetMessageField(sAnswer, lFieldLength, 1)
-            pRetornoObtenerLineasEncabezado.sLinea = Mid(sAnswer, 1, CInt(lFieldLength))
-
-            lRet = SUCCESS
-        End If
-
-        Return lRet
-
+        Return ObtenerLinea("(", usNumeroLinea, pRetornoObtenerLineasEncabezado)
     End Function
 
     ''' <summary>
     ''' Trailer line usNumeroLinea (vLinea_1 to vLinea_6) takes the text sTexto.
     ''' </summary>
     Public Function ConfigurarLineasCola(ByVal usNumeroLinea As UInt16, ByVal sTexto As String) As UInt32
+        Return ConfigurarLinea(")", usNumeroLinea, sTexto)
+    End Function
+
+    ''' <summary>
+    ''' Reads trailer line usNumeroLinea into RetornoObtenerLineasCola.
+    ''' </summary>
+    Public Function ObtenerLineasCola(ByVal usNumeroLinea As UInt16) As UInt32
+        Return ObtenerLinea("*", usNumeroLinea, pRetornoObtenerLineasCola)
+    End Function
+
+    ''' <summary>
+    ''' Header and trailer lines share one layout: command, line number, text.
+    ''' </summary>
+    Private Function ConfigurarLinea(ByVal sComando As String, ByVal usNumeroLinea As UInt16, ByVal sTexto As String) As UInt32
         Dim lRet As UInt32
         Dim sField As String
 
         'Comando
 
         PurgeMessage()
-        sField = ")"
+        sField = sComando
         lRet = AddMessageField(sField, 1)
 
         'Linea
@@ -1024,14 +984,14 @@ Partial Public Class CyteDexClass
     End Function
 
     ''' <summary>
-    ''' Reads trailer line usNumeroLinea into RetornoObtenerLineasCola.
+    ''' Reads one header or trailer line into stLinea, which keeps its value on a communication error.
     ''' </summary>
-    Public Function ObtenerLineasCola(ByVal usNumeroLinea As UInt16) As UInt32
+    Private Function ObtenerLinea(ByVal sComando As String, ByVal usNumeroLinea As UInt16, ByRef stLinea As stRetornoObtenerLineas) As UInt32
 
         Dim lRet As UInt32
         Dim lFieldLength As UInt32
         Dim sAnswer As String
-        Dim sData As String = "*"
+        Dim sData As String = sComando
 
         '-------------------------------
         PurgeMessage()
@@ -1053,7 +1013,7 @@ Partial Public Class CyteDexClass
             sAnswer = Space(150)
 
             lRet = GetMessageField(sAnswer, lFieldLength, 1)
-            pRetornoObtenerLineasCola.sLinea = Mid(sAnswer, 1, CInt(lFieldLength))
+            stLinea.sLinea = Mid(sAnswer, 1, CInt(lFieldLength))
 
             lRet = SUCCESS
         End If

@@ -477,6 +477,18 @@ static void r_maestro(const documento_t *d)
     r_txt(d->serialRef);
 }
 
+/* A document of the audit memory on paper: its header line, then one line an item. */
+static void imprimir_documento(const char *sPrefijo, const documento_t *d)
+{
+    int i;
+
+    papel("%s%s %08u %s %s Z %u%s  TOTAL %lld.%02lld", sPrefijo, NOMBRE_DOC[d->tipo], d->numero, d->fecha, d->hora,
+          d->numeroZ, d->anulado ? " ANULADA" : "", (long long)(total(d) / 100), (long long)(total(d) % 100));
+    for (i = 0; i < d->nItems; i++)
+        papel("  %s %s %u x %u T%u", d->items[i].codigo, d->items[i].descripcion, d->items[i].cantidad,
+              d->items[i].precio, d->items[i].impuesto);
+}
+
 /* ---------------------------------------------------------------- day and fiscal memory */
 
 static void r_jornada(const jornada_t *j, int nCampos)
@@ -599,17 +611,10 @@ static uint32_t siguiente(char cTipo)
         if (cTipo == 'f') imprimir_jornada("Z", z);
     } else {
         const documento_t *d = &mem.docs[cur.sel[cur.pos]];
-        int i;
         cur.doc = cur.sel[cur.pos++];
         cur.item = 0;
         r_maestro(d);
-        if (cTipo == 'a') {
-            papel("%s %08u %s %s Z %u%s  TOTAL %lld", NOMBRE_DOC[d->tipo], d->numero, d->fecha, d->hora,
-                  d->numeroZ, d->anulado ? " ANULADA" : "", (long long)total(d));
-            for (i = 0; i < d->nItems; i++)
-                papel("  %s %s %u x %u T%u", d->items[i].codigo, d->items[i].descripcion, d->items[i].cantidad,
-                      d->items[i].precio, d->items[i].impuesto);
-        }
+        if (cTipo == 'a') imprimir_documento("", d);
     }
     return OK;
 }
@@ -649,13 +654,7 @@ static uint32_t busqueda_reimpresion(void)
     for (i = mem.nDocs; i-- > 0 && !d;)
         if (mem.docs[i].tipo == uiTipo && mem.docs[i].numero == uiNumero) d = &mem.docs[i];
     if (!d) return ERR_NO_EXISTE;
-    if (uiModo == 1) {
-        papel("*** COPIA *** %s %08u %s %s", NOMBRE_DOC[d->tipo], d->numero, d->fecha, d->hora);
-        for (i = 0; i < d->nItems; i++)
-            papel("%s %u x %u T%u", d->items[i].descripcion, d->items[i].cantidad, d->items[i].precio,
-                  d->items[i].impuesto);
-        papel("TOTAL %lld.%02lld", (long long)(total(d) / 100), (long long)(total(d) % 100));
-    }
+    if (uiModo == 1) imprimir_documento("*** COPIA *** ", d);
     r_maestro(d);
     return OK;
 }
