@@ -31,8 +31,8 @@ Module Module1
 
     Sub Main()
         Dim args() As String
-        Dim sFile As StreamReader
-        Dim sOutFile As StreamWriter
+        Dim sFile As StreamReader = Nothing
+        Dim sOutFile As StreamWriter = Nothing
 
         Dim sData As String
         Dim sCommand As String
@@ -630,11 +630,11 @@ Module Module1
                                     Case "INFORMACION_CF"
                                         iReturn = Fenvalix.InformacionCF()
                                         If iReturn = 0 Then
-                                            Dim sResp(38) As String
-                                            ' Twenty values in the order below, with fixed widths:
-                                            ' type 2 digits, document numbers 8, amounts 12, item
-                                            ' count 4. Text fields are joined as returned, with no
-                                            ' quoting.
+                                            Dim sResp(40) As String
+                                            ' Twenty-one values in the order below, with fixed
+                                            ' widths: type 2 digits, document numbers 8, amounts 12,
+                                            ' item count 4. Text fields are joined as returned, with
+                                            ' no quoting.
                                             sResp(0) = Fenvalix.RetornoDatosMaestroTransacciones.usTipoDocumento.ToString("D2")
                                             sResp(1) = ","
                                             sResp(2) = Fenvalix.RetornoDatosMaestroTransacciones.uiNumeroDocumento.ToString("D8")
@@ -663,17 +663,19 @@ Module Module1
                                             sResp(25) = ","
                                             sResp(26) = Fenvalix.RetornoDatosMaestroTransacciones.uiMontoImpuesto3.ToString("D12")
                                             sResp(27) = ","
-                                            sResp(28) = Fenvalix.RetornoDatosMaestroTransacciones.uiMontoImpuesto4.ToString("D12")
+                                            sResp(28) = Fenvalix.RetornoDatosMaestroTransacciones.uiMontoVenta4.ToString("D12")
                                             sResp(29) = ","
-                                            sResp(30) = Fenvalix.RetornoDatosMaestroTransacciones.uiMontoDescuento.ToString("D12")
+                                            sResp(30) = Fenvalix.RetornoDatosMaestroTransacciones.uiMontoImpuesto4.ToString("D12")
                                             sResp(31) = ","
-                                            sResp(32) = Fenvalix.RetornoDatosMaestroTransacciones.usCantidadItems.ToString("D4")
+                                            sResp(32) = Fenvalix.RetornoDatosMaestroTransacciones.uiMontoDescuento.ToString("D12")
                                             sResp(33) = ","
-                                            sResp(34) = Fenvalix.RetornoDatosMaestroTransacciones.bIndicadorAnulacion.ToString()
+                                            sResp(34) = Fenvalix.RetornoDatosMaestroTransacciones.usCantidadItems.ToString("D4")
                                             sResp(35) = ","
-                                            sResp(36) = Fenvalix.RetornoDatosMaestroTransacciones.uiNumeroDocumentoReferencia.ToString("D8")
+                                            sResp(36) = Fenvalix.RetornoDatosMaestroTransacciones.bIndicadorAnulacion.ToString()
                                             sResp(37) = ","
-                                            sResp(38) = Fenvalix.RetornoDatosMaestroTransacciones.sSerialReferencia
+                                            sResp(38) = Fenvalix.RetornoDatosMaestroTransacciones.uiNumeroDocumentoReferencia.ToString("D8")
+                                            sResp(39) = ","
+                                            sResp(40) = Fenvalix.RetornoDatosMaestroTransacciones.sSerialReferencia
                                             sData = String.Concat(sResp)
                                         End If
 
@@ -1050,7 +1052,7 @@ Module Module1
                                         If iReturn = 0 Then
                                             Dim sResp(40) As String
                                             ' This is the same record as INFORMACION_CF but with
-                                            ' 21 values and no zero padding on the numbers.
+                                            ' no zero padding on the numbers.
                                             ' Readers of this answer cannot rely on fixed field
                                             ' widths.
                                             sResp(0) = Fenvalix.RetornoDatosMaestroTransacciones.usTipoDocumento.ToString()
@@ -1063,7 +1065,7 @@ Module Module1
                                             sResp(7) = ","
                                             sResp(8) = Fenvalix.RetornoDatosMaestroTransacciones.sRucComprador
                                             sResp(9) = ","
-                                            sResp(10) = Fenvalix.RetornoDatosMaestroTransacciones.usDvComprador.ToString("N2")
+                                            sResp(10) = Fenvalix.RetornoDatosMaestroTransacciones.usDvComprador.ToString()
                                             sResp(11) = ","
                                             sResp(12) = Fenvalix.RetornoDatosMaestroTransacciones.sNombreComprador
                                             sResp(13) = ","
@@ -1097,6 +1099,10 @@ Module Module1
                                             sData = String.Concat(sResp)
                                         End If
 
+                                    Case Else
+                                        ' A name no case knows is not sent to the printer and
+                                        ' answers ERROR.
+                                        iReturn = 1
                                 End Select
 
                                 ' iReturn holds the result of the printer call made by this
@@ -1130,6 +1136,9 @@ Module Module1
                 End If
             Catch e As Exception
                 Console.WriteLine(e.Message)
+                If sFile IsNot Nothing Then sFile.Close()
+                If sOutFile IsNot Nothing Then sOutFile.Close()
+                Fenvalix.CerrarPuerto()
             End Try
 
             ' Debug mode keeps the console open until input arrives, so the messages above stay

@@ -57,7 +57,7 @@ Public Class dranoNixTests
         Dim sCampos = r(8).Split(","c)
         Assert.Equal("<INFORMACION_CF,OK,00,00000001,20261215", String.Join(",", sCampos, 0, 5))
         Assert.Equal("8-123-456,07,CLIENTE,000000000270,000000002250,000000000158", String.Join(",", sCampos, 6, 6))
-        Assert.Equal("000000000280,0002,0,00000000,>", String.Join(",", sCampos, 17, 5))
+        Assert.Equal("000000000000,000000000000,000000000280,0002,0,00000000,>", String.Join(",", sCampos, 16, 7))
     End Sub
 
     <Fact>
@@ -129,7 +129,7 @@ Public Class dranoNixTests
         Dim r = Respuestas(sCarpeta)
 
         Assert.StartsWith("<BUSQUEDA_REIMPRESION,OK,0,1,", r(4))
-        Assert.EndsWith(",8-123-456,7.00,CLIENTE,0,2500,175,0,0,0,0,0,0,0,1,0,0,>", r(4))
+        Assert.EndsWith(",8-123-456,7,CLIENTE,0,2500,175,0,0,0,0,0,0,0,1,0,0,>", r(4))
         Assert.Equal("<BUSQUEDA_REIMPRESION,ERROR>", r(5))
         Assert.Contains("*** COPIA *** FACTURA 00000001", Papel(sCarpeta))
     End Sub
@@ -153,11 +153,11 @@ Public Class dranoNixTests
 
     <Fact>
     Public Sub ComandoRechazadoRespondeError()
-        Dim r = Respuestas(Carpeta("<ABRIR_CF,0,01,02,CLIENTE,1,01,,,,001>", "<ITEM_CF,00,PAN,P001,1000,UN,100,0>", "<CERRAR_CF>",
-                                   "<REPORTE_Z>", "<CONFIGURAR_HEADER,9,MAL>", "<CONFIGURAR_FECHA_HORA,20261340,101500>",
+        Dim r = Respuestas(Carpeta("<ABRIR_CF,0,01,02,CLIENTE,1,01,,,,001>", "<ITEM_CF,00,PAN,P001,1000,UN,100,0>", "<NO_EXISTE,1>",
+                                   "<CERRAR_CF>", "<REPORTE_Z>", "<CONFIGURAR_HEADER,9,MAL>", "<CONFIGURAR_FECHA_HORA,20261340,101500>",
                                    "<PAGO_CF,1,00,EFECTIVO,100>", "<CERRAR_CF>"))
 
-        Assert.Equal({"<CERRAR_CF,ERROR>", "<REPORTE_Z,ERROR>", "<CONFIGURAR_HEADER,ERROR>", "<CONFIGURAR_FECHA_HORA,ERROR>",
+        Assert.Equal({"<NO_EXISTE,ERROR>", "<CERRAR_CF,ERROR>", "<REPORTE_Z,ERROR>", "<CONFIGURAR_HEADER,ERROR>", "<CONFIGURAR_FECHA_HORA,ERROR>",
                       "<PAGO_CF,OK,000000000000,000000000000>", "<CERRAR_CF,OK,000000000100,00000001>"}, r.Skip(2))
     End Sub
 
