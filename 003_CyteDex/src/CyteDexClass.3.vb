@@ -160,7 +160,13 @@ Partial Public Class CyteDexClass
                 End Try
             End If
             n = GetMessageField(sRet, nW, 19)
-            pRetornoDatosMaestroTransacciones.bIndicadorAnulacion = CByte(Mid(sRet, 1, nW))
+            If (nW > 0) Then
+                Try
+                    pRetornoDatosMaestroTransacciones.bIndicadorAnulacion = CByte(Mid(sRet, 1, nW))
+                Catch nError
+                    pRetornoDatosMaestroTransacciones.bIndicadorAnulacion = 0
+                End Try
+            End If
             n = GetMessageField(sRet, nW, 20)
             If (nW > 0) Then
                 Try

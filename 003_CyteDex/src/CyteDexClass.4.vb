@@ -44,9 +44,9 @@ Partial Public Class CyteDexClass
             ' member keeps whatever value it held before this call, not 0.
             If intLength > 0 Then
                 Try
-                    ' Text that is not numeric or lies outside the Short range (above 32767)
+                    ' Text that is not numeric or lies outside the UShort range (above 65535)
                     ' throws and is stored as 0. For example, "00123" gives 123.
-                    pRetornoDatosMemoriaFiscal.usNumeroZ = CShort(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.usNumeroZ = CUShort(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.usNumeroZ = 0
                 End Try
@@ -64,9 +64,9 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 6)
             If intLength > 0 Then
                 Try
-                    ' CInt throws on anything outside the Integer range, for example "2147483648",
+                    ' CUInt throws on anything outside the UInteger range, for example "4294967296",
                     ' and the member is then set to 0.
-                    pRetornoDatosMemoriaFiscal.uiMontoExentoFacturas = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoExentoFacturas = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoExentoFacturas = 0
                 End Try
@@ -77,7 +77,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 7)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoFacturas1 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoFacturas1 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas1 = 0
                 End Try
@@ -85,7 +85,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 8)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas1 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas1 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas1 = 0
                 End Try
@@ -93,7 +93,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 9)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoFacturas2 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoFacturas2 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas2 = 0
                 End Try
@@ -101,7 +101,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 10)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas2 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas2 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas2 = 0
                 End Try
@@ -109,7 +109,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 11)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoFacturas3 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoFacturas3 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas3 = 0
                 End Try
@@ -117,7 +117,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 12)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas3 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas3 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas3 = 0
                 End Try
@@ -125,7 +125,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 13)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoFacturas4 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoFacturas4 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas4 = 0
                 End Try
@@ -133,7 +133,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 14)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas4 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas4 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas4 = 0
                 End Try
@@ -143,7 +143,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 15)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoExentoNotasCredito = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoExentoNotasCredito = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoExentoNotasCredito = 0
                 End Try
@@ -151,7 +151,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 16)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito1 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito1 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito1 = 0
                 End Try
@@ -159,7 +159,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 17)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito1 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito1 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito1 = 0
                 End Try
@@ -167,7 +167,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 18)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito2 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito2 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito2 = 0
                 End Try
@@ -175,16 +175,15 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 19)
             If intIndex > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito2 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito2 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito2 = 0
                 End Try
-                pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito2 = CInt(Mid(strBuffer, 1, intLength))
             End If
             intIndex = GetMessageField(strBuffer, intLength, 20)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito3 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito3 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito3 = 0
                 End Try
@@ -192,7 +191,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 21)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito3 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito3 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito3 = 0
                 End Try
@@ -200,7 +199,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 22)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito4 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito4 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito4 = 0
                 End Try
@@ -208,7 +207,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 23)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito4 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito4 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito4 = 0
                 End Try
@@ -217,7 +216,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 24)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoExentoNotasDebito = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoExentoNotasDebito = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoExentoNotasDebito = 0
                 End Try
@@ -225,7 +224,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 25)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito1 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito1 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito1 = 0
                 End Try
@@ -233,16 +232,15 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 26)
             If intIndex > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito1 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito1 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito1 = 0
                 End Try
-                pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito1 = CInt(Mid(strBuffer, 1, intLength))
             End If
             intIndex = GetMessageField(strBuffer, intLength, 27)
             If intIndex > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito2 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito2 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito2 = 0
                 End Try
@@ -250,7 +248,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 28)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito2 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito2 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito2 = 0
                 End Try
@@ -258,16 +256,15 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 29)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito3 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito3 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito3 = 0
                 End Try
-                pRetornoDatosMemoriaFiscal.uiMontoNotasDebito3 = CInt(Mid(strBuffer, 1, intLength))
             End If
             intIndex = GetMessageField(strBuffer, intLength, 30)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito3 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito3 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito3 = 0
                 End Try
@@ -275,7 +272,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 31)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito4 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito4 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito4 = 0
                 End Try
@@ -283,7 +280,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 32)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito4 = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito4 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito4 = 0
                 End Try
@@ -301,7 +298,7 @@ Partial Public Class CyteDexClass
             intIndex = GetMessageField(strBuffer, intLength, 34)
             If intLength > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoDescuentos = CInt(Mid(strBuffer, 1, intLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoDescuentos = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoDescuentos = 0
                 End Try

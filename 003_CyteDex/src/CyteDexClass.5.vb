@@ -88,9 +88,9 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 1)
             If Respuesta > 0 Then
                 Try
-                    ' CShort accepts at most 32767. A larger number, empty text or non-numeric
+                    ' CUShort accepts at most 65535. A larger number, empty text or non-numeric
                     ' text leaves usNumeroZ at 0.
-                    pRetornoDatosMemoriaFiscal.usNumeroZ = CShort(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.usNumeroZ = CUShort(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.usNumeroZ = 0
                 End Try
@@ -118,10 +118,10 @@ Partial Public Class CyteDexClass
 
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 6)
             ' Fields 6 to 40 all follow one pattern. The read result must be positive, and a value
-            ' CInt cannot convert (empty, non-numeric or above 2147483647) is stored as 0.
+            ' that does not convert (empty, non-numeric or out of the member's range) is stored as 0.
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoExentoFacturas = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoExentoFacturas = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoExentoFacturas = 0
                 End Try
@@ -133,7 +133,7 @@ Partial Public Class CyteDexClass
                     ' Fields 7 to 14 come as amount and tax pairs per rate. Rate n has its amount
                     ' in field 5 + 2n and its tax in field 6 + 2n, so rate 3 uses fields 11 and
                     ' 12.
-                    pRetornoDatosMemoriaFiscal.uiMontoFacturas1 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoFacturas1 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas1 = 0
                 End Try
@@ -142,7 +142,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 8)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas1 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas1 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas1 = 0
                 End Try
@@ -151,7 +151,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 9)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoFacturas2 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoFacturas2 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas2 = 0
                 End Try
@@ -160,7 +160,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 10)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas2 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas2 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas2 = 0
                 End Try
@@ -169,7 +169,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 11)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoFacturas3 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoFacturas3 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas3 = 0
                 End Try
@@ -178,7 +178,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 12)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas3 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas3 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas3 = 0
                 End Try
@@ -187,7 +187,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 13)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoFacturas4 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoFacturas4 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas4 = 0
                 End Try
@@ -196,7 +196,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 14)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas4 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas4 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas4 = 0
                 End Try
@@ -209,7 +209,7 @@ Partial Public Class CyteDexClass
                 Try
                     ' Credit notes use the same layout shifted by 9: the exempt amount is field
                     ' 15, then rate pairs run from 16 to 23.
-                    pRetornoDatosMemoriaFiscal.uiMontoExentoNotasCredito = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoExentoNotasCredito = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoExentoNotasCredito = 0
                 End Try
@@ -218,7 +218,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 16)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito1 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito1 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito1 = 0
                 End Try
@@ -227,7 +227,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 17)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito1 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito1 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito1 = 0
                 End Try
@@ -236,7 +236,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 18)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito2 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito2 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito2 = 0
                 End Try
@@ -245,7 +245,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 19)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito2 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito2 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito2 = 0
                 End Try
@@ -254,7 +254,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 20)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito3 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito3 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito3 = 0
                 End Try
@@ -263,7 +263,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 21)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito3 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito3 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito3 = 0
                 End Try
@@ -272,7 +272,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 22)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito4 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito4 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito4 = 0
                 End Try
@@ -281,7 +281,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 23)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito4 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito4 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito4 = 0
                 End Try
@@ -294,7 +294,7 @@ Partial Public Class CyteDexClass
                 Try
                     ' Debit notes shift the layout by 9 more: the exempt amount is field 24, and
                     ' rate pairs run from 25 to 32.
-                    pRetornoDatosMemoriaFiscal.uiMontoExentoNotasDebito = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoExentoNotasDebito = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoExentoNotasDebito = 0
                 End Try
@@ -303,7 +303,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 25)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito1 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito1 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito1 = 0
                 End Try
@@ -312,7 +312,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 26)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito1 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito1 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito1 = 0
                 End Try
@@ -321,7 +321,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 27)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito2 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito2 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito2 = 0
                 End Try
@@ -330,7 +330,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 28)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito2 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito2 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito2 = 0
                 End Try
@@ -339,7 +339,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 29)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito3 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito3 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito3 = 0
                 End Try
@@ -348,7 +348,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 30)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito3 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito3 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito3 = 0
                 End Try
@@ -357,7 +357,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 31)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito4 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito4 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito4 = 0
                 End Try
@@ -366,7 +366,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 32)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito4 = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito4 = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito4 = 0
                 End Try
@@ -386,7 +386,7 @@ Partial Public Class CyteDexClass
             Respuesta = GetMessageField(CadenaRespuesta, lLength, 34)
             If Respuesta > 0 Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoDescuentos = CInt(Mid(CadenaRespuesta, 1, lLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoDescuentos = CUInt(Mid(CadenaRespuesta, 1, lLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoDescuentos = 0
                 End Try

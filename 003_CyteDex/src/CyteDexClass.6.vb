@@ -291,7 +291,13 @@ Partial Public Class CyteDexClass
             End If
 
             lRet = GetMessageField(szAnswer, lAnswerLen, 19)
-            pRetornoDatosMaestroTransacciones.bIndicadorAnulacion = CType(Mid$(szAnswer, 1, lAnswerLen), Byte)
+            If lAnswerLen > 0 Then
+                Try
+                    pRetornoDatosMaestroTransacciones.bIndicadorAnulacion = CType(Mid$(szAnswer, 1, lAnswerLen), Byte)
+                Catch exExec
+                    pRetornoDatosMaestroTransacciones.bIndicadorAnulacion = 0
+                End Try
+            End If
 
             lRet = GetMessageField(szAnswer, lAnswerLen, 20)
             If lAnswerLen > 0 Then

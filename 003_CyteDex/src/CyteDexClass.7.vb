@@ -60,10 +60,10 @@ Partial Public Class CyteDexClass
             If (ulRetVal > 0) Then
 
                 Try
-                    ' CShort accepts only -32768 to 32767, so a Z number above 32767 or any
+                    ' CUShort accepts only 0 to 65535, so a Z number above 65535 or any
                     ' non-numeric text throws. The Catch then stores 0, which looks the same as a
                     ' real zero.
-                    pRetornoDatosMemoriaFiscal.usNumeroZ = CShort(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.usNumeroZ = CUShort(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.usNumeroZ = 0
                 End Try
@@ -97,11 +97,11 @@ Partial Public Class CyteDexClass
             ' stale data.
             If (ulRetVal > 0) Then
                 Try
-                    ' CInt tops out at 2147483647, but these amount fields are 14 digits wide. A
-                    ' value such as 00000012345678 parses to 12345678. Anything from 2147483648 up
+                    ' CUInt tops out at 4294967295, but these amount fields are 14 digits wide. A
+                    ' value such as 00000012345678 parses to 12345678. Anything from 4294967296 up
                     ' throws, is caught, and is stored as 0, so an overflow cannot be told apart
                     ' from an empty total.
-                    pRetornoDatosMemoriaFiscal.uiMontoExentoFacturas = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoExentoFacturas = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoExentoFacturas = 0
                 End Try
@@ -112,7 +112,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 7)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoFacturas1 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoFacturas1 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas1 = 0
                 End Try
@@ -123,7 +123,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 8)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas1 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas1 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas1 = 0
                 End Try
@@ -133,7 +133,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 9)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoFacturas2 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoFacturas2 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas2 = 0
                 End Try
@@ -143,7 +143,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 10)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas2 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas2 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas2 = 0
                 End Try
@@ -153,7 +153,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 11)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoFacturas3 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoFacturas3 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas3 = 0
                 End Try
@@ -163,7 +163,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 12)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas3 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas3 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas3 = 0
                 End Try
@@ -173,7 +173,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 13)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoFacturas4 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoFacturas4 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas4 = 0
                 End Try
@@ -183,7 +183,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 14)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas4 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas4 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas4 = 0
                 End Try
@@ -193,7 +193,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 15)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoExentoNotasCredito = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoExentoNotasCredito = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoExentoNotasCredito = 0
                 End Try
@@ -203,7 +203,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 16)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito1 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito1 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito1 = 0
                 End Try
@@ -213,7 +213,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 17)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito1 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito1 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito1 = 0
                 End Try
@@ -223,7 +223,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 18)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito2 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito2 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito2 = 0
                 End Try
@@ -233,7 +233,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 19)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito2 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito2 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito2 = 0
                 End Try
@@ -243,7 +243,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 20)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito3 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito3 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito3 = 0
                 End Try
@@ -253,7 +253,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 21)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito3 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito3 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito3 = 0
                 End Try
@@ -263,7 +263,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 22)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito4 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasCredito4 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito4 = 0
                 End Try
@@ -273,7 +273,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 23)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito4 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito4 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito4 = 0
                 End Try
@@ -283,7 +283,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 24)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoExentoNotasDebito = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoExentoNotasDebito = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoExentoNotasDebito = 0
                 End Try
@@ -293,7 +293,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 25)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito1 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito1 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito1 = 0
                 End Try
@@ -304,7 +304,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 26)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito1 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito1 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito1 = 0
                 End Try
@@ -314,7 +314,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 27)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito2 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito2 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito2 = 0
                 End Try
@@ -326,7 +326,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 28)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito2 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito2 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito2 = 0
                 End Try
@@ -336,7 +336,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 29)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito3 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito3 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito3 = 0
                 End Try
@@ -346,7 +346,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 30)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito3 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito3 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito3 = 0
                 End Try
@@ -356,7 +356,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 31)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito4 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoNotasDebito4 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito4 = 0
                 End Try
@@ -366,7 +366,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 32)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito4 = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito4 = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito4 = 0
                 End Try
@@ -386,7 +386,7 @@ Partial Public Class CyteDexClass
             ulRetVal = GetMessageField(sTemp, ulFieldLength, 34)
             If (ulRetVal > 0) Then
                 Try
-                    pRetornoDatosMemoriaFiscal.uiMontoDescuentos = CInt(Mid(sTemp, 1, ulFieldLength))
+                    pRetornoDatosMemoriaFiscal.uiMontoDescuentos = CUInt(Mid(sTemp, 1, ulFieldLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoDescuentos = 0
                 End Try

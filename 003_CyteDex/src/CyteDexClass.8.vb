@@ -104,15 +104,15 @@ Partial Public Class CyteDexClass
         uiCodError = GetLastCommError()
         ' On a communication error no header field is touched, and that error code is returned.
         If uiCodError = 0 Then
-
+            ' Each document starts from an empty record, so nothing is kept from the previous one.
+            pRetornoDatosMaestroTransacciones = New stRetornoDatosMaestroTransacciones
 
             ' The 150-space buffer is set once and reused for all 21 fields. Each value is cut to
             ' uiTamCampo characters, so nothing past the current field's length is taken.
             sCadena = Space(150)
             uiCodError = GetMessageField(sCadena, uiTamCampo, 1)
-            ' An empty numeric field skips this assignment, so the member keeps its value from the
-            ' previous document instead of going to 0. Text fields have no such guard and simply
-            ' become empty. The same holds for every guarded field here and in the other methods.
+            ' An empty numeric field skips this assignment and stays 0. Text fields have no such
+            ' guard and simply become empty.
             If uiTamCampo > 0 Then
                 Try
                     ' Text that is not a number, or lies outside the Short range (for example
@@ -257,13 +257,19 @@ Partial Public Class CyteDexClass
             End If
 
             uiCodError = GetMessageField(sCadena, uiTamCampo, 19)
-            pRetornoDatosMaestroTransacciones.bIndicadorAnulacion = Mid(sCadena, 1, uiTamCampo)
+            If uiTamCampo > 0 Then
+                Try
+                    pRetornoDatosMaestroTransacciones.bIndicadorAnulacion = Mid(sCadena, 1, uiTamCampo)
+                Catch Err
+                    pRetornoDatosMaestroTransacciones.bIndicadorAnulacion = 0
+                End Try
+            End If
 
 
             'PARA ANULACIONES
             uiCodError = GetMessageField(sCadena, uiTamCampo, 20)
             ' Fields 20 and 21 identify the referenced document for voids. When they are empty,
-            ' the reference number keeps its previous value while the serial becomes empty.
+            ' the reference number stays 0 and the serial becomes empty.
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiNumeroDocumentoReferencia = CInt(Mid(sCadena, 1, uiTamCampo))
@@ -577,7 +583,13 @@ Partial Public Class CyteDexClass
 
 
             uiCodError = GetMessageField(sCadena, uiTamCampo, 19)
-            pRetornoDatosMaestroTransacciones.bIndicadorAnulacion = Mid(sCadena, 1, uiTamCampo)
+            If uiTamCampo > 0 Then
+                Try
+                    pRetornoDatosMaestroTransacciones.bIndicadorAnulacion = Mid(sCadena, 1, uiTamCampo)
+                Catch Err
+                    pRetornoDatosMaestroTransacciones.bIndicadorAnulacion = 0
+                End Try
+            End If
 
 
             ''PARA ANULACIONES

@@ -55,6 +55,28 @@ Public Class CyteDexClassTests
     End Sub
 
     <Fact>
+    Public Sub TotalesSobre2147483647EnJornadaYMemoriaFiscal()
+        Dim oImpresora = Impresora()
+        For i = 1 To 2
+            Assert.Equal(0UI, oImpresora.AbrirCF(0, "01", "02", "CLIENTE", "8-1-1", 7, "", "", "", 1))
+            Assert.Equal(0UI, oImpresora.ItemCF(0, "LOTE", "L001", 1000, "UN", 1500000000UI, 0))
+            Assert.Equal(0UI, oImpresora.PagoCF(1, 0, "EFECTIVO", 1500000000UI))
+            Assert.Equal(0UI, oImpresora.CerrarCF())
+        Next
+
+        Assert.Equal(0UI, oImpresora.InformacionJornadaFiscal())
+        Assert.Equal(3000000000UI, oImpresora.RetornoDatosMemoriaFiscal.uiMontoExentoFacturas)
+        Assert.Equal(0UI, oImpresora.ReporteZ())
+        Assert.Equal(0UI, oImpresora.IniciarLecturaMfRangoCierresZ(1, 1))
+        Assert.Equal(0UI, oImpresora.ObtenerDatosLecturaMf())
+        Assert.Equal(3000000000UI, oImpresora.RetornoDatosMemoriaFiscal.uiMontoExentoFacturas)
+        Assert.Equal(0UI, oImpresora.FinalizarLecturaMf())
+        Assert.Equal(0UI, oImpresora.IniciarReporteMfRangoCierresZ(1, 1))
+        Assert.Equal(0UI, oImpresora.ObtenerDatosReporteMf())
+        Assert.Equal(3000000000UI, oImpresora.RetornoDatosMemoriaFiscal.uiMontoExentoFacturas)
+    End Sub
+
+    <Fact>
     Public Sub ReporteMemoriaFiscalPorCierresZYPorFechas()
         Dim oImpresora = DosJornadas()
 
