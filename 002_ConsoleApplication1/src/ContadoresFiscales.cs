@@ -246,6 +246,7 @@ namespace ConsoleApplication1
             temp.AppendLine("Total 10% notas DB\t\t=" + Total10PorCientoNotasDB.ToString());
             temp.AppendLine("Total 15% notas DB\t\t=" + Total15PorCientoNotasDB.ToString());
             temp.AppendLine("Total X% notas DB\t\t=" + TotalXPorCientoNotasDB.ToString());
+            temp.AppendLine("Total ISC% notas DB\t\t=" + TotalISCNotasDB.ToString());
 
             temp.AppendLine("Numero Notas Credito\t\t=" + NumeroNotasCR.ToString());
             temp.AppendLine("Total Notas Credito\t\t=" + TotalNotasCR.ToString());
