@@ -1,5 +1,5 @@
 ''' <summary>
-''' Interfaz COM de los reportes y lecturas de memoria que implementa CyteDexClass.6.vb.
+''' Interfaz COM de los reportes y lecturas de memoria que implementa CyteDexClass.ReporteMaYLecturaMf.vb.
 ''' </summary>
 Public Interface _CyteDexClass
     Function IniciarReporteMaRangoFechas(ByVal sFechaInicio As String, ByVal sFechaFin As String, ByVal usFiltroTransacciones As UInt16) As UInteger
