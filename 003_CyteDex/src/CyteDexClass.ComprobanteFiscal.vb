@@ -54,7 +54,7 @@ Partial Public Class CyteDexClass
         SendSerialMessage()
         ' Busy-waits with no pause or timeout while the state is 2, so the call does not return
         ' until the library reports another state.
-        Do While GetCommunicationState() = 2
+        Do While GetCommunicationState() = BUSY
         Loop
         ' A nonzero code is returned as is, and no stored result is touched, so the previous
         ' command's values remain.
@@ -115,7 +115,7 @@ Partial Public Class CyteDexClass
         AddMessageField(szField, 1)
 
         SendSerialMessage()
-        Do While GetCommunicationState() = 2
+        Do While GetCommunicationState() = BUSY
         Loop
         ItemCF = GetLastCommError()
         If ItemCF = 0 Then
@@ -149,7 +149,7 @@ Partial Public Class CyteDexClass
         AddMessageField(szField, 1)
 
         SendSerialMessage()
-        Do While GetCommunicationState() = 2
+        Do While GetCommunicationState() = BUSY
         Loop
         SubtotalCF = GetLastCommError()
         If SubtotalCF = 0 Then
@@ -294,7 +294,7 @@ Partial Public Class CyteDexClass
         AddMessageField(szData, Len(szData))
 
         SendSerialMessage()
-        Do While GetCommunicationState() = 2
+        Do While GetCommunicationState() = BUSY
         Loop
         DescuentoCF = GetLastCommError()
         If DescuentoCF = 0 Then
@@ -337,7 +337,7 @@ Partial Public Class CyteDexClass
         AddMessageField(szField, Len(uiMontoPago.ToString()))
 
         SendSerialMessage()
-        Do While GetCommunicationState() = 2
+        Do While GetCommunicationState() = BUSY
         Loop
         PagoCF = GetLastCommError()
         If PagoCF = 0 Then
@@ -377,7 +377,7 @@ Partial Public Class CyteDexClass
         AddMessageField(szField, 1)
 
         SendSerialMessage()
-        Do While GetCommunicationState() = 2
+        Do While GetCommunicationState() = BUSY
         Loop
         CerrarCF = GetLastCommError()
         If CerrarCF = 0 Then
@@ -416,7 +416,7 @@ Partial Public Class CyteDexClass
         AddMessageField(szField, 1)
 
         SendSerialMessage()
-        Do While GetCommunicationState() = 2
+        Do While GetCommunicationState() = BUSY
         Loop
         ' No reply fields are read; only the communication result is returned.
         CancelarCF = GetLastCommError()
@@ -463,7 +463,7 @@ Partial Public Class CyteDexClass
         AddMessageField(sLinea, Len(sLinea))
 
         SendSerialMessage()
-        Do While GetCommunicationState() = 2
+        Do While GetCommunicationState() = BUSY
         Loop
         ' As with cancelling, only the communication result is returned and nothing is stored.
         ComentarioCF = GetLastCommError()

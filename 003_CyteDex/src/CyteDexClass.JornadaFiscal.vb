@@ -30,7 +30,7 @@ Partial Public Class CyteDexClass
         ' GetLastCommError, not from this state.
         Do
             intIndex = GetCommunicationState()
-        Loop Until intIndex <> 2
+        Loop Until intIndex <> BUSY
         ' The reply is read only when the last error code is 0. Any other code is passed back to
         ' the caller unchanged.
         intIndex = GetLastCommError()
@@ -407,7 +407,7 @@ Partial Public Class CyteDexClass
         ' leaves 2.
         Do
             intIndex = GetCommunicationState()
-        Loop Until intIndex <> 2
+        Loop Until intIndex <> BUSY
         intIndex = GetLastCommError()
         If intIndex = 0 Then
             ' Only field 1 is read from the reply. The buffer is 20 spaces, as in

@@ -42,7 +42,7 @@ Partial Public Class CyteDexClass
             ' State 2 means the reply is still pending. The loop spins with no pause or limit and
             ' ends only when the state changes.
             uiCodError = GetCommunicationState()
-        Loop While uiCodError = 2
+        Loop While uiCodError = BUSY
 
         ' The returned code comes from GetLastCommError alone. The AddMessageField results above
         ' are overwritten without being checked.
@@ -99,7 +99,7 @@ Partial Public Class CyteDexClass
         'ESPERAR RESPUESTA
         Do
             uiCodError = GetCommunicationState()
-        Loop While uiCodError = 2
+        Loop While uiCodError = BUSY
 
         uiCodError = GetLastCommError()
         ' On a communication error no header field is touched, and that error code is returned.
@@ -316,7 +316,7 @@ Partial Public Class CyteDexClass
         'ESPERAR RESPUESTA
         Do
             uiCodError = GetCommunicationState()
-        Loop While uiCodError = 2
+        Loop While uiCodError = BUSY
 
         uiCodError = GetLastCommError()
         ' Nothing below runs unless the last exchange reported code 0.
@@ -395,7 +395,7 @@ Partial Public Class CyteDexClass
         'ESPERAR RESPUESTA
         Do
             uiCodError = GetCommunicationState()
-        Loop While uiCodError = 2
+        Loop While uiCodError = BUSY
 
         'LEER ULTIMO COMANDO RECIBIDO
         FinalizarLecturaMa = GetLastCommError()
@@ -436,7 +436,7 @@ Partial Public Class CyteDexClass
         'ESPERAR RESPUESTA
         Do
             uiCodError = GetCommunicationState()
-        Loop While uiCodError = 2
+        Loop While uiCodError = BUSY
 
         uiCodError = GetLastCommError()
         If uiCodError = 0 Then

@@ -39,7 +39,7 @@ Partial Public Class CyteDexClass
             ' Reply fields may be read only after this loop exits. While the state reads 2, the
             ' reply is not complete and GetLastCommError would not yet describe this command.
             ulRetVal = GetCommunicationState()
-        Loop While ulRetVal = 2
+        Loop While ulRetVal = BUSY
 
         'Recibir mensaje  de retorno (ARRLMFFFFFFFFFFFFFFFFFFFFIIIIIIIIIIIIIIIIIIII)
         '************************************************************************************
@@ -491,7 +491,7 @@ Partial Public Class CyteDexClass
             ' The same wait as in the other commands. GetLastCommError is meaningful only once the
             ' state is no longer 2.
             ulRetVal = GetCommunicationState()
-        Loop While ulRetVal = 2
+        Loop While ulRetVal = BUSY
 
         'Recibir mensaje  de retorno (IRDF)
         '************************************************************************************
@@ -534,7 +534,7 @@ Partial Public Class CyteDexClass
             ' Reply field 1 may be read only after transmission ends, which is when the state
             ' leaves 2.
             ulRetVal = GetCommunicationState()
-        Loop While ulRetVal = 2
+        Loop While ulRetVal = BUSY
 
         'Recibir mensaje  de retorno (RDF¦)
         '************************************************************************************

@@ -26,7 +26,7 @@ Partial Public Class CyteDexClass
         ' only after that.
         Do
             n = GetCommunicationState()
-        Loop While (n = 2)
+        Loop While (n = BUSY)
         n = GetLastCommError()
         If (n = 0) Then
             ' One 150-character buffer is reused for every field, so each read must be cut with
@@ -195,7 +195,7 @@ Partial Public Class CyteDexClass
         SendSerialMessage()
         Do
             n = GetCommunicationState()
-        Loop While (n = 2)
+        Loop While (n = BUSY)
         n = GetLastCommError()
         Return n
     End Function
@@ -230,7 +230,7 @@ Partial Public Class CyteDexClass
         SendSerialMessage()
         Do
             n = GetCommunicationState()
-        Loop While (n = 2)
+        Loop While (n = BUSY)
         n = GetLastCommError()
         Return n
     End Function
@@ -248,7 +248,7 @@ Partial Public Class CyteDexClass
         SendSerialMessage()
         Do
             n = GetCommunicationState()
-        Loop While (n = 2)
+        Loop While (n = BUSY)
         n = GetLastCommError()
         If (n = 0) Then
             ' The 10-character buffer limits the document number read here to 10 digits.
@@ -286,7 +286,7 @@ Partial Public Class CyteDexClass
         SendSerialMessage()
         Do
             n = GetCommunicationState()
-        Loop While (n = 2)
+        Loop While (n = BUSY)
         n = GetLastCommError()
         If (n = 0) Then
             sRet = Space(10)
@@ -315,7 +315,7 @@ Partial Public Class CyteDexClass
         SendSerialMessage()
         Do
             n = GetCommunicationState()
-        Loop While (n = 2)
+        Loop While (n = BUSY)
         n = GetLastCommError()
         Return n
     End Function

@@ -32,7 +32,7 @@ Partial Public Class CyteDexClass
         ' the exchange leaves that state.
         Do
             lRet = GetCommunicationState()
-        Loop While lRet = 2
+        Loop While lRet = BUSY
 
         ' From here on, lRet is the link's error code; only 0 lets the reply be parsed.
         lRet = GetLastCommError()
@@ -91,7 +91,7 @@ Partial Public Class CyteDexClass
 
         Do
             lRet = GetCommunicationState()
-        Loop While lRet = 2
+        Loop While lRet = BUSY
 
         lRet = GetLastCommError()
 
@@ -138,7 +138,7 @@ Partial Public Class CyteDexClass
 
         Do
             lRet = GetCommunicationState()
-        Loop While lRet = 2
+        Loop While lRet = BUSY
 
         lRet = GetLastCommError()
 
@@ -338,7 +338,7 @@ Partial Public Class CyteDexClass
 
         Do
             lRet = GetCommunicationState()
-        Loop While lRet = 2
+        Loop While lRet = BUSY
 
         ' This is the only call that returns GetLastCommError directly; the others return their
         ' own lRet.
@@ -373,7 +373,7 @@ Partial Public Class CyteDexClass
 
         Do
             lRet = GetCommunicationState()
-        Loop While lRet = 2
+        Loop While lRet = BUSY
 
         lRet = GetLastCommError()
 
@@ -424,7 +424,7 @@ Partial Public Class CyteDexClass
 
         Do
             lRet = GetCommunicationState()
-        Loop While lRet = 2
+        Loop While lRet = BUSY
 
         lRet = GetLastCommError()
 

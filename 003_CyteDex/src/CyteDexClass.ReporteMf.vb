@@ -34,7 +34,7 @@ Partial Public Class CyteDexClass
         ' that state.
         Do
             Respuesta = GetCommunicationState()
-        Loop While Respuesta = 2
+        Loop While Respuesta = BUSY
 
         ' Only a result of 0 lets the reply be parsed. Any other value is returned unchanged.
         Respuesta = GetLastCommError()
@@ -76,7 +76,7 @@ Partial Public Class CyteDexClass
 
         Do
             Respuesta = GetCommunicationState()
-        Loop While Respuesta = 2
+        Loop While Respuesta = BUSY
 
         Respuesta = GetLastCommError()
 
@@ -475,7 +475,7 @@ Partial Public Class CyteDexClass
 
         Do
             Respuesta = GetCommunicationState()
-        Loop While Respuesta = 2
+        Loop While Respuesta = BUSY
 
         ' 0 means the end command was exchanged without a communication error.
         Return GetLastCommError()

@@ -30,10 +30,10 @@ Partial Public Class CyteDexClass
 
     Private Const SUCCESS As UInt32 = &H0
     ''' <summary>
-    ''' The polling loops keep calling GetCommunicationState while it returns this value. They exit
-    ''' only once the state changes.
+    ''' GetCommunicationState returns this value while an exchange is under way. The polling loops
+    ''' keep calling it and exit only once the state changes.
     ''' </summary>
-    Private Const IDLE As UInt32 = &H2I
+    Private Const BUSY As UInt32 = &H2
 
 #End Region
 
@@ -511,7 +511,7 @@ Partial Public Class CyteDexClass
         ' outcome is taken from GetLastCommError.
         Do
             lRet = GetCommunicationState()
-        Loop While (lRet = IDLE)
+        Loop While (lRet = BUSY)
 
         lRet = GetLastCommError()
 
@@ -584,7 +584,7 @@ Partial Public Class CyteDexClass
 
         Do
             lRet = GetCommunicationState()
-        Loop While (lRet = IDLE)
+        Loop While (lRet = BUSY)
 
         lRet = GetLastCommError()
 
@@ -712,7 +712,7 @@ Partial Public Class CyteDexClass
 
         Do
             lRet = GetCommunicationState()
-        Loop While (lRet = IDLE)
+        Loop While (lRet = BUSY)
 
         lRet = GetLastCommError()
 
@@ -768,7 +768,7 @@ Partial Public Class CyteDexClass
         SendSerialMessage()
         Do
             lRet = GetCommunicationState()
-        Loop While (lRet = IDLE)
+        Loop While (lRet = BUSY)
 
         ' No answer fields are read. The caller gets only the communication error code.
         Return GetLastCommError()
@@ -795,7 +795,7 @@ Partial Public Class CyteDexClass
 
         Do
             lRet = GetCommunicationState()
-        Loop While (lRet = IDLE)
+        Loop While (lRet = BUSY)
 
         lRet = GetLastCommError()
 
@@ -839,7 +839,7 @@ Partial Public Class CyteDexClass
 
         Do
             lRet = GetCommunicationState()
-        Loop While (lRet = IDLE)
+        Loop While (lRet = BUSY)
 
         lRet = GetLastCommError()
 
@@ -978,7 +978,7 @@ Partial Public Class CyteDexClass
         SendSerialMessage()
         Do
             lRet = GetCommunicationState()
-        Loop While (lRet = IDLE)
+        Loop While (lRet = BUSY)
 
         Return GetLastCommError()
     End Function
@@ -1004,7 +1004,7 @@ Partial Public Class CyteDexClass
 
         Do
             lRet = GetCommunicationState()
-        Loop While (lRet = IDLE)
+        Loop While (lRet = BUSY)
 
         lRet = GetLastCommError()
 
@@ -1047,7 +1047,7 @@ Partial Public Class CyteDexClass
 
         Do
             lRet = GetCommunicationState()
-        Loop While (lRet = IDLE)
+        Loop While (lRet = BUSY)
 
         lRet = GetLastCommError()
 
@@ -1099,7 +1099,7 @@ Partial Public Class CyteDexClass
 
         Do
             lRet = GetCommunicationState()
-        Loop While (lRet = IDLE)
+        Loop While (lRet = BUSY)
 
         lRet = GetLastCommError()
 
@@ -1142,7 +1142,7 @@ Partial Public Class CyteDexClass
         SendSerialMessage()
         Do
             lRet = GetCommunicationState()
-        Loop While (lRet = IDLE)
+        Loop While (lRet = BUSY)
 
         Return GetLastCommError()
     End Function
@@ -1166,7 +1166,7 @@ Partial Public Class CyteDexClass
         SendSerialMessage()
         Do
             lRet = GetCommunicationState()
-        Loop While (lRet = IDLE)
+        Loop While (lRet = BUSY)
 
         Return GetLastCommError()
     End Function
@@ -1259,7 +1259,7 @@ Partial Public Class CyteDexClass
             SendSerialMessage()
             Do
                 lRet = GetCommunicationState()
-            Loop While (lRet = IDLE)
+            Loop While (lRet = BUSY)
 
             ' Like ConfigurarFechaHora, this returns only the communication error, with no answer
             ' fields read.
