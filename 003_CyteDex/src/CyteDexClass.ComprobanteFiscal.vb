@@ -439,7 +439,7 @@ Partial Public Class CyteDexClass
         'Si viene el tag atributo
         If bAtributo <> 0 Then
             'Si es formato necesito toda la información
-            If bAtributo = 128 Then
+            If bAtributo = vCodigoBarra Then
                 ' Index 5 gives six elements: ESC, attribute, type, width, height and then the
                 ' text.
                 Dim szTemp(5) As String

@@ -12,7 +12,7 @@ Partial Public Class CyteDexClass
     Public Function InformacionJornadaFiscal() As UInteger
 
 
-        Dim intIndex As UInteger
+        Dim intResult As UInteger
         Dim strBuffer As String
         Dim intLength As UInteger
         Dim strCommand As String
@@ -23,23 +23,23 @@ Partial Public Class CyteDexClass
         strCommand = "r"
         ' The second argument matches the length of the text passed in: 1 for a command letter, 8
         ' for each date in IniciarReporteMfRangoFechas.
-        intIndex = AddMessageField(strCommand, 1)
+        intResult = AddMessageField(strCommand, 1)
         Call SendSerialMessage()
         ' There is no timeout in this loop, so the call returns only when GetCommunicationState
         ' reports a value other than 2. Whether the exchange worked is then read from
         ' GetLastCommError, not from this state.
         Do
-            intIndex = GetCommunicationState()
-        Loop Until intIndex <> BUSY
+            intResult = GetCommunicationState()
+        Loop Until intResult <> BUSY
         ' The reply is read only when the last error code is 0. Any other code is passed back to
         ' the caller unchanged.
-        intIndex = GetLastCommError()
-        If intIndex = 0 Then
+        intResult = GetLastCommError()
+        If intResult = 0 Then
             ' One 20-character buffer is reused for every field. Each value is taken as its first
             ' intLength characters, so text left over from a longer earlier field past that length
             ' is ignored.
             strBuffer = Space(20)
-            intIndex = GetMessageField(strBuffer, intLength, 1)
+            intResult = GetMessageField(strBuffer, intLength, 1)
             ' A numeric field is converted only when it has characters. When intLength is 0 the
             ' member keeps whatever value it held before this call, not 0.
             If intLength > 0 Then
@@ -51,17 +51,17 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.usNumeroZ = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 2)
+            intResult = GetMessageField(strBuffer, intLength, 2)
             ' Fields 2 to 5 are copied as text without a length check. An empty field gives an
             ' empty string, because Mid with a length of 0 returns "".
             pRetornoDatosMemoriaFiscal.sFechaZ = Mid(strBuffer, 1, intLength)
-            intIndex = GetMessageField(strBuffer, intLength, 3)
+            intResult = GetMessageField(strBuffer, intLength, 3)
             pRetornoDatosMemoriaFiscal.sHoraZ = Mid(strBuffer, 1, intLength)
-            intIndex = GetMessageField(strBuffer, intLength, 4)
+            intResult = GetMessageField(strBuffer, intLength, 4)
             pRetornoDatosMemoriaFiscal.sFechaInicioZ = Mid(strBuffer, 1, intLength)
-            intIndex = GetMessageField(strBuffer, intLength, 5)
+            intResult = GetMessageField(strBuffer, intLength, 5)
             pRetornoDatosMemoriaFiscal.sHoraInicioZ = Mid(strBuffer, 1, intLength)
-            intIndex = GetMessageField(strBuffer, intLength, 6)
+            intResult = GetMessageField(strBuffer, intLength, 6)
             If intLength > 0 Then
                 Try
                     ' CUInt throws on anything outside the UInteger range, for example "4294967296",
@@ -74,7 +74,7 @@ Partial Public Class CyteDexClass
             ' Fields 7 to 14 come in pairs: an amount followed by its tax, for groups 1 to 4.
             ' Fields 16 to 23 for credit notes and 25 to 32 for debit notes follow the same
             ' layout.
-            intIndex = GetMessageField(strBuffer, intLength, 7)
+            intResult = GetMessageField(strBuffer, intLength, 7)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas1 = CUInt(Mid(strBuffer, 1, intLength))
@@ -82,7 +82,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas1 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 8)
+            intResult = GetMessageField(strBuffer, intLength, 8)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas1 = CUInt(Mid(strBuffer, 1, intLength))
@@ -90,7 +90,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas1 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 9)
+            intResult = GetMessageField(strBuffer, intLength, 9)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas2 = CUInt(Mid(strBuffer, 1, intLength))
@@ -98,7 +98,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas2 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 10)
+            intResult = GetMessageField(strBuffer, intLength, 10)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas2 = CUInt(Mid(strBuffer, 1, intLength))
@@ -106,7 +106,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas2 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 11)
+            intResult = GetMessageField(strBuffer, intLength, 11)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas3 = CUInt(Mid(strBuffer, 1, intLength))
@@ -114,7 +114,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas3 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 12)
+            intResult = GetMessageField(strBuffer, intLength, 12)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas3 = CUInt(Mid(strBuffer, 1, intLength))
@@ -122,7 +122,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas3 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 13)
+            intResult = GetMessageField(strBuffer, intLength, 13)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas4 = CUInt(Mid(strBuffer, 1, intLength))
@@ -130,7 +130,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoFacturas4 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 14)
+            intResult = GetMessageField(strBuffer, intLength, 14)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoFacturas4 = CUInt(Mid(strBuffer, 1, intLength))
@@ -140,7 +140,7 @@ Partial Public Class CyteDexClass
             End If
             ' Fields 15 to 23 hold credit-note totals. Field 15 is the exempt amount, as field 6
             ' is for invoices.
-            intIndex = GetMessageField(strBuffer, intLength, 15)
+            intResult = GetMessageField(strBuffer, intLength, 15)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoExentoNotasCredito = CUInt(Mid(strBuffer, 1, intLength))
@@ -148,7 +148,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoExentoNotasCredito = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 16)
+            intResult = GetMessageField(strBuffer, intLength, 16)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito1 = CUInt(Mid(strBuffer, 1, intLength))
@@ -156,7 +156,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito1 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 17)
+            intResult = GetMessageField(strBuffer, intLength, 17)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito1 = CUInt(Mid(strBuffer, 1, intLength))
@@ -164,7 +164,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito1 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 18)
+            intResult = GetMessageField(strBuffer, intLength, 18)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito2 = CUInt(Mid(strBuffer, 1, intLength))
@@ -172,15 +172,15 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito2 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 19)
-            If intIndex > 0 Then
+            intResult = GetMessageField(strBuffer, intLength, 19)
+            If intResult > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito2 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito2 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 20)
+            intResult = GetMessageField(strBuffer, intLength, 20)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito3 = CUInt(Mid(strBuffer, 1, intLength))
@@ -188,7 +188,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito3 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 21)
+            intResult = GetMessageField(strBuffer, intLength, 21)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito3 = CUInt(Mid(strBuffer, 1, intLength))
@@ -196,7 +196,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito3 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 22)
+            intResult = GetMessageField(strBuffer, intLength, 22)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito4 = CUInt(Mid(strBuffer, 1, intLength))
@@ -204,7 +204,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoNotasCredito4 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 23)
+            intResult = GetMessageField(strBuffer, intLength, 23)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasCredito4 = CUInt(Mid(strBuffer, 1, intLength))
@@ -213,7 +213,7 @@ Partial Public Class CyteDexClass
                 End Try
             End If
             ' Fields 24 to 32 hold debit-note totals. Field 24 is the exempt amount.
-            intIndex = GetMessageField(strBuffer, intLength, 24)
+            intResult = GetMessageField(strBuffer, intLength, 24)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoExentoNotasDebito = CUInt(Mid(strBuffer, 1, intLength))
@@ -221,7 +221,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoExentoNotasDebito = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 25)
+            intResult = GetMessageField(strBuffer, intLength, 25)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito1 = CUInt(Mid(strBuffer, 1, intLength))
@@ -229,23 +229,23 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito1 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 26)
-            If intIndex > 0 Then
+            intResult = GetMessageField(strBuffer, intLength, 26)
+            If intResult > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito1 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito1 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 27)
-            If intIndex > 0 Then
+            intResult = GetMessageField(strBuffer, intLength, 27)
+            If intResult > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito2 = CUInt(Mid(strBuffer, 1, intLength))
                 Catch ex As Exception
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito2 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 28)
+            intResult = GetMessageField(strBuffer, intLength, 28)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito2 = CUInt(Mid(strBuffer, 1, intLength))
@@ -253,7 +253,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito2 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 29)
+            intResult = GetMessageField(strBuffer, intLength, 29)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito3 = CUInt(Mid(strBuffer, 1, intLength))
@@ -261,7 +261,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito3 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 30)
+            intResult = GetMessageField(strBuffer, intLength, 30)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito3 = CUInt(Mid(strBuffer, 1, intLength))
@@ -269,7 +269,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito3 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 31)
+            intResult = GetMessageField(strBuffer, intLength, 31)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito4 = CUInt(Mid(strBuffer, 1, intLength))
@@ -277,7 +277,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoNotasDebito4 = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 32)
+            intResult = GetMessageField(strBuffer, intLength, 32)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoImpuestoNotasDebito4 = CUInt(Mid(strBuffer, 1, intLength))
@@ -287,7 +287,7 @@ Partial Public Class CyteDexClass
             End If
             ' Fields 33 to 42 hold discount, document-count and document-number values. Each one
             ' stays unchanged when empty and becomes 0 when it cannot be converted.
-            intIndex = GetMessageField(strBuffer, intLength, 33)
+            intResult = GetMessageField(strBuffer, intLength, 33)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiCantidadDescuentos = CInt(Mid(strBuffer, 1, intLength))
@@ -295,7 +295,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiCantidadDescuentos = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 34)
+            intResult = GetMessageField(strBuffer, intLength, 34)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiMontoDescuentos = CUInt(Mid(strBuffer, 1, intLength))
@@ -303,7 +303,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiMontoDescuentos = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 35)
+            intResult = GetMessageField(strBuffer, intLength, 35)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiNumeroFacturaInicial = CInt(Mid(strBuffer, 1, intLength))
@@ -311,7 +311,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiNumeroFacturaInicial = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 36)
+            intResult = GetMessageField(strBuffer, intLength, 36)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiNumeroFacturaFinal = CInt(Mid(strBuffer, 1, intLength))
@@ -319,7 +319,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiNumeroFacturaFinal = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 37)
+            intResult = GetMessageField(strBuffer, intLength, 37)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiCantidadDocumentosAnulados = CInt(Mid(strBuffer, 1, intLength))
@@ -327,7 +327,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiCantidadDocumentosAnulados = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 38)
+            intResult = GetMessageField(strBuffer, intLength, 38)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiCantidadNotasCredito = CInt(Mid(strBuffer, 1, intLength))
@@ -335,7 +335,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiCantidadNotasCredito = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 39)
+            intResult = GetMessageField(strBuffer, intLength, 39)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiCantidadNotasDebito = CInt(Mid(strBuffer, 1, intLength))
@@ -343,7 +343,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiCantidadNotasDebito = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 40)
+            intResult = GetMessageField(strBuffer, intLength, 40)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiCantidadNoFiscales = CInt(Mid(strBuffer, 1, intLength))
@@ -351,7 +351,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiCantidadNoFiscales = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 41)
+            intResult = GetMessageField(strBuffer, intLength, 41)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiUltimaNotaCredito = CInt(Mid(strBuffer, 1, intLength))
@@ -359,7 +359,7 @@ Partial Public Class CyteDexClass
                     pRetornoDatosMemoriaFiscal.uiUltimaNotaCredito = 0
                 End Try
             End If
-            intIndex = GetMessageField(strBuffer, intLength, 42)
+            intResult = GetMessageField(strBuffer, intLength, 42)
             If intLength > 0 Then
                 Try
                     pRetornoDatosMemoriaFiscal.uiUltimaNotaDebito = CInt(Mid(strBuffer, 1, intLength))
@@ -372,7 +372,7 @@ Partial Public Class CyteDexClass
             ' to convert shows up in the record as 0 and is not reported here.
             InformacionJornadaFiscal = 0
         Else
-            InformacionJornadaFiscal = intIndex
+            InformacionJornadaFiscal = intResult
             Exit Function
         End If
 
@@ -384,7 +384,7 @@ Partial Public Class CyteDexClass
     ''' it returns the GetLastCommError code.
     ''' </summary>
     Public Function IniciarReporteMfRangoFechas(ByVal bTipo As Byte, ByVal sFechaInicio As String, ByVal sFechaFin As String) As UInteger
-        Dim intIndex As UInteger
+        Dim intResult As UInteger
         Dim strBuffer As String
         Dim intLength As UInteger
         Dim strCommand As String
@@ -392,35 +392,35 @@ Partial Public Class CyteDexClass
         Call PurgeMessage()
 
         strCommand = "t"
-        intIndex = AddMessageField(strCommand, 1)
+        intResult = AddMessageField(strCommand, 1)
         ' bTipo goes out as its decimal text, so 3 becomes "3". This is one character for values 0
         ' to 9, matching the width of 1 passed next.
         strCommand = bTipo.ToString
-        intIndex = AddMessageField(strCommand, 1)
+        intResult = AddMessageField(strCommand, 1)
         ' Both dates are sent as the caller passes them, with no formatting or checking here. The
         ' width given for each is 8.
-        intIndex = AddMessageField(sFechaInicio, 8)
-        intIndex = AddMessageField(sFechaFin, 8)
+        intResult = AddMessageField(sFechaInicio, 8)
+        intResult = AddMessageField(sFechaFin, 8)
 
         Call SendSerialMessage()
         ' This uses the same wait as InformacionJornadaFiscal. It returns only once the state
         ' leaves 2.
         Do
-            intIndex = GetCommunicationState()
-        Loop Until intIndex <> BUSY
-        intIndex = GetLastCommError()
-        If intIndex = 0 Then
+            intResult = GetCommunicationState()
+        Loop Until intResult <> BUSY
+        intResult = GetLastCommError()
+        If intResult = 0 Then
             ' Only field 1 is read from the reply. The buffer is 20 spaces, as in
             ' InformacionJornadaFiscal.
             strBuffer = Space(20)
-            intIndex = GetMessageField(strBuffer, intLength, 1)
+            intResult = GetMessageField(strBuffer, intLength, 1)
             ' This count is read without a Try, unlike the fields of InformacionJornadaFiscal. A
             ' count that CInt cannot convert raises an exception to the caller instead of
             ' producing a return code.
-            If intIndex > 0 Then pRetornoIniciarReporte.uiCantidadRegistros = CInt(Mid(strBuffer, 1, intLength))
+            If intResult > 0 Then pRetornoIniciarReporte.uiCantidadRegistros = CInt(Mid(strBuffer, 1, intLength))
             IniciarReporteMfRangoFechas = 0
         Else
-            IniciarReporteMfRangoFechas = intIndex
+            IniciarReporteMfRangoFechas = intResult
             Exit Function
         End If
     End Function

@@ -15,12 +15,12 @@ Partial Public Class CyteDexClass
         Dim n As UInt32
         Dim sRet As String
         Dim nError As Exception
-        Dim bCommand As String = "K"
+        Dim sCommandCode As String = "K"
 
         ' Any fields left from an earlier command are discarded before the command byte is added
         ' as field 1.
         PurgeMessage()
-        n = AddMessageField(bCommand, 1)
+        n = AddMessageField(sCommandCode, 1)
         SendSerialMessage()
         ' Blocks the caller for as long as GetCommunicationState reports 2. The error code is read
         ' only after that.
@@ -189,9 +189,9 @@ Partial Public Class CyteDexClass
 
     Public Function AbrirCNF() As UInt32
         Dim n As UInt32
-        Dim bCommand As String = "`"
+        Dim sCommandCode As String = "`"
         PurgeMessage()
-        n = AddMessageField(bCommand, 1)
+        n = AddMessageField(sCommandCode, 1)
         SendSerialMessage()
         Do
             n = GetCommunicationState()
@@ -206,20 +206,17 @@ Partial Public Class CyteDexClass
     ''' </summary>
     Public Function LineaCNF(ByVal sLinea As String, Optional ByVal bAtributo As Byte = 0, Optional ByVal bTipo As Byte = 0, Optional ByVal bAncho As Byte = 0, Optional ByVal bAlto As Byte = 0) As UInt32
         Dim n As UInt32
-        Dim bCommand As String = "a"
-        Dim sCommand As String
+        Dim sCommandCode As String = "a"
 
         PurgeMessage()
-        n = AddMessageField(bCommand, 1)
+        n = AddMessageField(sCommandCode, 1)
         If (bAtributo <> 0) Then
-            If (bAtributo = &H80) Then
+            If (bAtributo = vCodigoBarra) Then
                 ' With bAtributo = &H80, bTipo = 1, bAncho = 2 and bAlto = 2, the text "Total" is
                 ' sent as ESC, &H80, 1, 2, 2, "Total", which is 10 characters.
-                sCommand = "" & Chr(27) & Chr(bAtributo) & Chr(bTipo) & Chr(bAncho) & Chr(bAlto) & sLinea
-                sLinea = sCommand
+                sLinea = Chr(27) & Chr(bAtributo) & Chr(bTipo) & Chr(bAncho) & Chr(bAlto) & sLinea
             Else
-                sCommand = "" & Chr(27) & Chr(bAtributo)
-                sLinea = sCommand & sLinea
+                sLinea = Chr(27) & Chr(bAtributo) & sLinea
             End If
         End If
 
@@ -240,11 +237,11 @@ Partial Public Class CyteDexClass
         Dim n As UInt32
         Dim sRet As String
         Dim nError As Exception
-        Dim bCommand As String = "b"
+        Dim sCommandCode As String = "b"
 
 
         PurgeMessage()
-        n = AddMessageField(bCommand, 1)
+        n = AddMessageField(sCommandCode, 1)
         SendSerialMessage()
         Do
             n = GetCommunicationState()
@@ -279,10 +276,10 @@ Partial Public Class CyteDexClass
         Dim n As UInt32
         Dim sRet As String
         Dim nError As Exception
-        Dim bCommand As String = "p"
+        Dim sCommandCode As String = "p"
 
         PurgeMessage()
-        n = AddMessageField(bCommand, 1)
+        n = AddMessageField(sCommandCode, 1)
         SendSerialMessage()
         Do
             n = GetCommunicationState()
@@ -308,10 +305,10 @@ Partial Public Class CyteDexClass
 
     Public Function ReporteX() As UInt32
         Dim n As UInt32
-        Dim bCommand As String = "q"
+        Dim sCommandCode As String = "q"
 
         PurgeMessage()
-        n = AddMessageField(bCommand, 1)
+        n = AddMessageField(sCommandCode, 1)
         SendSerialMessage()
         Do
             n = GetCommunicationState()
