@@ -27,17 +27,16 @@ Module Module1
     ''' One printer connection serves the whole run. Each answer is read from the matching Retorno
     ''' property right after its call, and only when that call returned 0.
     ''' </summary>
-    Private Fenvalix As New cytedex.CyteDexClass
+    Private Fenvalix As New CyteDexClass
 
     Sub Main()
         Dim args() As String
-        Dim sFile As StreamReader = Nothing
-        Dim sOutFile As StreamWriter = Nothing
+        Dim srFile As StreamReader = Nothing
+        Dim swOutFile As StreamWriter = Nothing
 
         Dim sData As String
         Dim sCommand As String
-        Dim sResponse As String
-        Dim iCommand As Integer
+        Dim iEnd As Integer
         Dim iNext As Integer
 
         Dim iReturn As UInt32
@@ -75,11 +74,11 @@ Module Module1
                 ' config.dat is read from the current working directory as four lines in fixed
                 ' order: port, input file, debug flag and base path. It is opened before the Try
                 ' below, so an error opening it is not caught there.
-                sFile = New StreamReader("config.dat")
+                srFile = New StreamReader("config.dat")
 
                 ' Strings.Trim returns "" for Nothing, so a missing line simply fails the bracket
                 ' test and leaves that setting unchanged.
-                sData = sFile.ReadLine
+                sData = srFile.ReadLine
                 sData = Microsoft.VisualBasic.Trim(sData).ToUpper
                 If (sData.StartsWith("<") And sData.EndsWith(">")) Then
                     If Mid(sData, 2, 3) = "COM" Then
@@ -89,7 +88,7 @@ Module Module1
                     End If
                 End If
 
-                sData = sFile.ReadLine
+                sData = srFile.ReadLine
                 sData = Microsoft.VisualBasic.Trim(sData).ToUpper
                 If (sData.StartsWith("<") And sData.EndsWith(">")) Then
                     ' The test includes '>' because the brackets are still present at this point.
@@ -99,7 +98,7 @@ Module Module1
                     End If
                 End If
 
-                sData = sFile.ReadLine
+                sData = srFile.ReadLine
                 sData = Microsoft.VisualBasic.Trim(sData).ToUpper
                 If (sData.StartsWith("<") And sData.EndsWith(">")) Then
                     If Microsoft.VisualBasic.Left(sData, 7) = "<DEBUG," Then
@@ -114,7 +113,7 @@ Module Module1
                     End If
                 End If
 
-                sData = sFile.ReadLine
+                sData = srFile.ReadLine
                 sData = Microsoft.VisualBasic.Trim(sData).ToUpper
                 If (sData.StartsWith("<") And sData.EndsWith(">")) Then
                     If Microsoft.VisualBasic.Left(sData, 6) = "<RUTA," Then
@@ -129,7 +128,7 @@ Module Module1
                     sRuta = "."
                 End If
 
-                sFile.Close()
+                srFile.Close()
             End If
 
             Console.WriteLine("Puerto: " & sPort)
@@ -144,13 +143,13 @@ Module Module1
                     ' AbrirPuerto returns 0 on success. On any other value, no input is read and
                     ' no answer file is created.
                     If iReturn = 0 Then
-                        sFile = New StreamReader(sRuta & "\infiles\" & sInFile)
+                        srFile = New StreamReader(sRuta & "\infiles\" & sInFile)
                         ' The answer file takes the input name with an "OUT_" prefix and goes to
                         ' the outfiles folder next to infiles. StreamWriter replaces any existing
                         ' file of that name. Both folders must already exist under sRuta.
-                        sOutFile = New StreamWriter(sRuta & "\outfiles\OUT_" & sInFile)
-                        Do Until sFile.EndOfStream
-                            sData = sFile.ReadLine
+                        swOutFile = New StreamWriter(sRuta & "\outfiles\OUT_" & sInFile)
+                        Do Until srFile.EndOfStream
+                            sData = srFile.ReadLine
                             ' Input lines are neither trimmed nor uppercased, unlike the config
                             ' values. A line with leading or trailing spaces, or one not wrapped
                             ' in '<' and '>', is skipped and gets no answer line.
@@ -189,7 +188,7 @@ Module Module1
                                         ' step on is the first character of the first parameter.
                                         ' Every case that parses parameters starts this way.
                                         iNext = iNext + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
                                             ' Only the single character at iNext is read, as a
                                             ' digit: '3' is code 51, and 51 - 48 gives 3. Any
@@ -198,7 +197,7 @@ Module Module1
                                             ' just above. A character below '0' makes the value
                                             ' negative, and CByte throws.
                                             btTipo = CByte(AscW(sData(iNext)) - 48)
-                                            Console.WriteLine("1 TIPO: " & bttipo.ToString())
+                                            Console.WriteLine("1 TIPO: " & btTipo.ToString())
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("1 TIPO: ERROR EN PARAMETRO")
@@ -214,108 +213,108 @@ Module Module1
                                         End Try
                                         ' Each next field starts one past the delimiter just
                                         ' found.
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
                                             ' iNext is the zero-based start of the field and
-                                            ' iCommand is the zero-based index of the comma that
+                                            ' iEnd is the zero-based index of the comma that
                                             ' ends it. Mid is one-based, so it starts at iNext + 1
-                                            ' and takes iCommand - iNext characters. When the
+                                            ' and takes iEnd - iNext characters. When the
                                             ' comma is missing, IndexOf returns -1, the length
                                             ' goes negative, Mid throws and the Catch ends the
                                             ' run. A middle field therefore cannot contain a
                                             ' comma, and ",," gives an empty string.
-                                            sSucursal = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sSucursal = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("2 SUCURSAL: " & sSucursal)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("2 SUCURSAL: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
-                                            sCaja = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sCaja = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("3 CAJA: " & sCaja)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("3 CAJA: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
                                             ' The name is a middle field, so a comma inside it
                                             ' would be taken as the end of the field.
-                                            sRazonSocial = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sRazonSocial = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("4 RAZON SOCIAL: " & sRazonSocial)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("4 RAZON SOCIAL: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
-                                            sRuc = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sRuc = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("5 RUC: " & sRuc)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("5 RUC: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
                                             ' CShort followed by the assignment to UInt16 accepts
                                             ' only 0 to 32767. A larger value overflows CShort and
                                             ' a negative one overflows the UInt16; either
                                             ' exception, or an empty field, ends the run.
-                                            usDv = CShort(Mid(sData, iNext + 1, iCommand - iNext))
+                                            usDv = CShort(Mid(sData, iNext + 1, iEnd - iNext))
                                             Console.WriteLine("6 DV: " & usDv.ToString("D2"))
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("6 DV: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
-                                            sFacRef = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sFacRef = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("7 FACTURA REFERENCIA: " & sFacRef)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("7 FACTURA REFERENCIA: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
-                                            sFechaRef = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sFechaRef = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("8 FECHA REFERENCIA: " & sFechaRef)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("8 FECHA REFERENCIA: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
-                                            sSerialRef = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sSerialRef = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("9 SERIAL REFERENCIA: " & sSerialRef)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("9 SERIAL REFERENCIA: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
+                                        iNext = iEnd + 1
                                         ' The last field of every command ends at the first '>'
                                         ' after its start, not at a comma.
-                                        iCommand = sData.IndexOf(">", iNext)
+                                        iEnd = sData.IndexOf(">", iNext)
                                         Try
                                             ' The logo number has the 0 to 32767 range and ends at
                                             ' '>'.
-                                            usLogo = CShort(Mid(sData, iNext + 1, iCommand - iNext))
+                                            usLogo = CShort(Mid(sData, iNext + 1, iEnd - iNext))
                                             Console.WriteLine("10 Logo: " & usLogo.ToString("D3"))
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
@@ -347,78 +346,78 @@ Module Module1
                                         Dim btImpuesto As Byte
 
                                         iNext = iNext + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
                                             ' This field has the same 0 to 32767 range as the
                                             ' other CShort fields.
-                                            usTipoItem = CShort(Mid(sData, iNext + 1, iCommand - iNext))
+                                            usTipoItem = CShort(Mid(sData, iNext + 1, iEnd - iNext))
                                             Console.WriteLine("1 TIPO ITEM: " & usTipoItem.ToString("D2"))
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("1 TIPO ITEM: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
                                             ' The description is a middle field, so it cannot
                                             ' contain a comma.
-                                            sDescrItem = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sDescrItem = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("2 DESCRIPCION ITEM: " & sDescrItem)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("2 DESCRIPCION ITEM: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
-                                            sCodigoItem = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sCodigoItem = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("3 CODIGO ITEM: " & sCodigoItem)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("3 CODIGO ITEM: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
                                             ' CInt into UInt32 accepts 0 to 2147483647. A negative
                                             ' quantity throws on the assignment and ends the run.
                                             ' The number is passed on as written, with no scaling
                                             ' here.
-                                            uiCantidad = CInt(Mid(sData, iNext + 1, iCommand - iNext))
+                                            uiCantidad = CInt(Mid(sData, iNext + 1, iEnd - iNext))
                                             Console.WriteLine("4 CANTIDAD ITEM: " & uiCantidad.ToString())
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("4 CANTIDAD ITEM: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
-                                            sUnidades = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sUnidades = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("5 UNIDADES: " & sUnidades)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("5 UNIDADES: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
                                             ' Same range and rule as the quantity. The price goes
                                             ' to the printer as the whole number written in the
                                             ' file.
-                                            uiPrecio = CInt(Mid(sData, iNext + 1, iCommand - iNext))
+                                            uiPrecio = CInt(Mid(sData, iNext + 1, iEnd - iNext))
                                             Console.WriteLine("6 PRECIO UNITARIO: " & uiPrecio.ToString())
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("6 PRECIO UNITARIO: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(">", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(">", iNext)
                                         Try
                                             ' Only the first character is read, as with TIPO.
                                             ' Anything after it, up to '>', is ignored.
@@ -441,7 +440,7 @@ Module Module1
                                         Dim btModo As Byte
 
                                         iNext = iNext + 1
-                                        iCommand = sData.IndexOf(">", iNext)
+                                        iEnd = sData.IndexOf(">", iNext)
                                         Try
                                             ' A single digit is read; anything after it, up to
                                             ' '>', is ignored.
@@ -497,7 +496,7 @@ Module Module1
                                         Dim uiMontoPago As UInt32
 
                                         iNext = iNext + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
                                             btTipoPago = CByte(AscW(sData(iNext)) - 48)
                                             Console.WriteLine("1 TIPO PAGO: " & btTipoPago.ToString())
@@ -506,35 +505,35 @@ Module Module1
                                             Console.WriteLine("1 TIPO PAGO: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
                                             ' The payment form has the 0 to 32767 range.
-                                            usFormaPago = CShort(Mid(sData, iNext + 1, iCommand - iNext))
+                                            usFormaPago = CShort(Mid(sData, iNext + 1, iEnd - iNext))
                                             Console.WriteLine("2 FORMA PAGO: " & usFormaPago.ToString("D2"))
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("2 FORMA PAGO: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
                                             ' The description is a middle field, so it cannot
                                             ' contain a comma.
-                                            sDescrPago = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sDescrPago = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("3 DESCRIPCION PAGO: " & sDescrPago)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("3 DESCRIPCION PAGO: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(">", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(">", iNext)
                                         Try
                                             ' CInt into UInt32 accepts 0 to 2147483647. A negative
                                             ' amount ends the run.
-                                            uiMontoPago = CInt(Mid(sData, iNext + 1, iCommand - iNext))
+                                            uiMontoPago = CInt(Mid(sData, iNext + 1, iEnd - iNext))
                                             Console.WriteLine("4 MONTO PAGO: " & uiMontoPago.ToString())
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
@@ -554,7 +553,7 @@ Module Module1
                                         Dim usPorcentaje As UInt16
 
                                         iNext = iNext + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
                                             btModo = CByte(AscW(sData(iNext)) - 48)
                                             Console.WriteLine("1 MODO: " & btModo.ToString())
@@ -563,23 +562,23 @@ Module Module1
                                             Console.WriteLine("1 MODO: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
-                                            sDescr = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sDescr = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("3 DESCRIPCION: " & sDescr)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("3 DESCRIPCION: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(">", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(">", iNext)
                                         Try
                                             ' CInt into UInt16 limits the percentage to 0 to
                                             ' 65535. A value outside that range throws on the
                                             ' assignment and ends the run.
-                                            usPorcentaje = CInt(Mid(sData, iNext + 1, iCommand - iNext))
+                                            usPorcentaje = CInt(Mid(sData, iNext + 1, iEnd - iNext))
                                             Console.WriteLine("4 PORCENTAJE: " & usPorcentaje.ToString())
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
@@ -610,12 +609,12 @@ Module Module1
                                         Dim sTexto As String
 
                                         iNext = iNext + 1
-                                        iCommand = sData.IndexOf(">", iNext)
+                                        iEnd = sData.IndexOf(">", iNext)
                                         Try
                                             ' This single field runs to the first '>', so the text
                                             ' may contain commas. A '>' inside the text cuts it
                                             ' short at that point.
-                                            sTexto = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sTexto = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("1 TEXTO: " & sTexto)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
@@ -691,9 +690,9 @@ Module Module1
                                         Dim sTexto As String
 
                                         iNext = iNext + 1
-                                        iCommand = sData.IndexOf(">", iNext)
+                                        iEnd = sData.IndexOf(">", iNext)
                                         Try
-                                            sTexto = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sTexto = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("1 TEXTO: " & sTexto)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
@@ -725,20 +724,20 @@ Module Module1
                                         ' Date and time reach the printer as text, with no check
                                         ' of their format here.
                                         iNext = iNext + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
-                                            sFecha = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sFecha = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("1 FECHA: " & sFecha)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("1 FECHA: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(">", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(">", iNext)
                                         Try
                                             ' The time is the last field and ends at '>'.
-                                            sHora = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sHora = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("2 HORA: " & sHora)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
@@ -754,10 +753,10 @@ Module Module1
                                         Dim usLineas As UInt16
 
                                         iNext = iNext + 1
-                                        iCommand = sData.IndexOf(">", iNext)
+                                        iEnd = sData.IndexOf(">", iNext)
                                         Try
                                             ' The line count has the 0 to 32767 range.
-                                            usLineas = CShort(Mid(sData, iNext + 1, iCommand - iNext))
+                                            usLineas = CShort(Mid(sData, iNext + 1, iEnd - iNext))
                                             Console.WriteLine("1 LINEAS: " & usLineas.ToString())
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
@@ -799,7 +798,7 @@ Module Module1
                                         Dim btFuente As Byte
 
                                         iNext = iNext + 1
-                                        iCommand = sData.IndexOf(">", iNext)
+                                        iEnd = sData.IndexOf(">", iNext)
                                         Try
                                             ' The font is read as a single digit; anything after
                                             ' it is ignored.
@@ -907,22 +906,22 @@ Module Module1
                                         Dim sTexto As String
 
                                         iNext = iNext + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
                                             ' The line number has the 0 to 32767 range.
-                                            usNumeroLinea = CShort(Mid(sData, iNext + 1, iCommand - iNext))
+                                            usNumeroLinea = CShort(Mid(sData, iNext + 1, iEnd - iNext))
                                             Console.WriteLine("1 NUMERO DE LINEA: " & usNumeroLinea.ToString())
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("1 NUMERO DE LINEA: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(">", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(">", iNext)
                                         Try
                                             ' The text is the last field and runs to the first
                                             ' '>', so it may contain commas.
-                                            sTexto = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sTexto = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("2 TEXTO: " & sTexto)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
@@ -937,9 +936,9 @@ Module Module1
                                     Case "OBTENER_HEADER"
                                         Dim usNumeroLinea As UInt16
                                         iNext = iNext + 1
-                                        iCommand = sData.IndexOf(">", iNext)
+                                        iEnd = sData.IndexOf(">", iNext)
                                         Try
-                                            usNumeroLinea = CShort(Mid(sData, iNext + 1, iCommand - iNext))
+                                            usNumeroLinea = CShort(Mid(sData, iNext + 1, iEnd - iNext))
                                             Console.WriteLine("1 NUMERO DE LINEA: " & usNumeroLinea.ToString())
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
@@ -956,21 +955,21 @@ Module Module1
                                         Dim sTexto As String
 
                                         iNext = iNext + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
-                                            usNumeroLinea = CShort(Mid(sData, iNext + 1, iCommand - iNext))
+                                            usNumeroLinea = CShort(Mid(sData, iNext + 1, iEnd - iNext))
                                             Console.WriteLine("1 NUMERO DE LINEA: " & usNumeroLinea.ToString())
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
                                             Console.WriteLine("1 NUMERO DE LINEA: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(">", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(">", iNext)
                                         Try
                                             ' The text is the last field and runs to the first
                                             ' '>', so it may contain commas.
-                                            sTexto = Mid(sData, iNext + 1, iCommand - iNext)
+                                            sTexto = Mid(sData, iNext + 1, iEnd - iNext)
                                             Console.WriteLine("2 TEXTO: " & sTexto)
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
@@ -986,9 +985,9 @@ Module Module1
                                         Dim usNumeroLinea As UInt16
 
                                         iNext = iNext + 1
-                                        iCommand = sData.IndexOf(">", iNext)
+                                        iEnd = sData.IndexOf(">", iNext)
                                         Try
-                                            usNumeroLinea = CShort(Mid(sData, iNext + 1, iCommand - iNext))
+                                            usNumeroLinea = CShort(Mid(sData, iNext + 1, iEnd - iNext))
                                             Console.WriteLine("1 NUMERO DE LINEA: " & usNumeroLinea.ToString())
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
@@ -1014,7 +1013,7 @@ Module Module1
                                         Dim uiNumeroDocumento As UInt16
 
                                         iNext = iNext + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
                                             ' Mode and type are single digits; extra characters
                                             ' before each comma are skipped.
@@ -1025,8 +1024,8 @@ Module Module1
                                             Console.WriteLine("1 MODO: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(",", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(",", iNext)
                                         Try
                                             btTipo = CByte(AscW(sData(iNext)) - 48)
                                             Console.WriteLine("2 TIPO: " & btTipo.ToString())
@@ -1035,13 +1034,13 @@ Module Module1
                                             Console.WriteLine("2 TIPO: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iNext = iCommand + 1
-                                        iCommand = sData.IndexOf(">", iNext)
+                                        iNext = iEnd + 1
+                                        iEnd = sData.IndexOf(">", iNext)
                                         Try
                                             ' CInt into UInt16 limits the document number to 0 to
                                             ' 65535. A larger or negative value throws and ends
                                             ' the run.
-                                            uiNumeroDocumento = CInt(Mid(sData, iNext + 1, iCommand - iNext))
+                                            uiNumeroDocumento = CInt(Mid(sData, iNext + 1, iEnd - iNext))
                                             Console.WriteLine("3 NUMERO DOCUMENTO: " & uiNumeroDocumento.ToString())
                                         Catch e As Exception
                                             Console.WriteLine(e.Message)
@@ -1113,10 +1112,10 @@ Module Module1
                                     ' The answer format is "<NAME,OK,payload>". Commands with
                                     ' nothing to report set sData to "", which gives, for example,
                                     ' "<CANCELAR_CF,OK,>".
-                                    sOutFile.WriteLine("<" & sCommand & ",OK," & sData & ">")
+                                    swOutFile.WriteLine("<" & sCommand & ",OK," & sData & ">")
                                     Console.WriteLine(sCommand & " OK " & sData)
                                 Else
-                                    sOutFile.WriteLine("<" & sCommand & ",ERROR>")
+                                    swOutFile.WriteLine("<" & sCommand & ",ERROR>")
                                     Console.WriteLine(sCommand & " ERROR")
                                 End If
                             End If
@@ -1124,8 +1123,8 @@ Module Module1
 
                         ' This is reached both at the normal end of the file and after any Exit
                         ' Do. Files and port are closed in both cases.
-                        sFile.Close()
-                        sOutFile.Close()
+                        srFile.Close()
+                        swOutFile.Close()
 
                         iReturn = Fenvalix.CerrarPuerto()
                     Else
@@ -1136,8 +1135,8 @@ Module Module1
                 End If
             Catch e As Exception
                 Console.WriteLine(e.Message)
-                If sFile IsNot Nothing Then sFile.Close()
-                If sOutFile IsNot Nothing Then sOutFile.Close()
+                If srFile IsNot Nothing Then srFile.Close()
+                If swOutFile IsNot Nothing Then swOutFile.Close()
                 Fenvalix.CerrarPuerto()
             End Try
 
