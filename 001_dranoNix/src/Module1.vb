@@ -50,7 +50,7 @@ Module Module1
         ' Everything below runs only when VersionNetFrameWork accepts the version string.
         ' Otherwise only the final message is printed.
         If Fenvalix.VersionNetFrameWork(sVersion) Then
-            Console.WriteLine("ValbeVio v1.03.591 " & sVersion)
+            Console.WriteLine("ValbeVio v" & APP_VERSION_H & "." & APP_VERSION_L & "." & APP_COUNTRY_CODE & " " & sVersion)
 
             ' GetCommandLineArgs puts the program path in element 0, so a length of 3 means
             ' exactly two user arguments: the port, then the input file. Any other count falls
@@ -139,7 +139,7 @@ Module Module1
                     ' leaves an empty string; CShort throws and the outer Catch prints the
                     ' message.
                     usPort = CShort(Microsoft.VisualBasic.Right(sPort, Len(sPort) - 3))
-                    iReturn = Fenvalix.AbrirPuerto(usPort, 9600)
+                    iReturn = Fenvalix.AbrirPuerto(usPort, CyteDexClass.vBaud_9600)
                     ' AbrirPuerto returns 0 on success. On any other value, no input is read and
                     ' no answer file is created.
                     If iReturn = 0 Then
@@ -621,7 +621,7 @@ Module Module1
                                             Console.WriteLine("1 TEXTO: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iReturn = Fenvalix.ComentarioCF(sTexto, 0, 0, 0, 0)
+                                        iReturn = Fenvalix.ComentarioCF(sTexto, CyteDexClass.vNinguno, 0, 0, 0)
                                         If iReturn = 0 Then
                                             sData = ""
                                         End If
@@ -699,7 +699,7 @@ Module Module1
                                             Console.WriteLine("1 TEXTO: ERROR EN PARAMETRO")
                                             Exit Do
                                         End Try
-                                        iReturn = Fenvalix.LineaCNF(sTexto, 0, 0, 0, 0)
+                                        iReturn = Fenvalix.LineaCNF(sTexto, CyteDexClass.vNinguno, 0, 0, 0)
                                         If iReturn = 0 Then
                                             sData = ""
                                         End If
@@ -770,13 +770,13 @@ Module Module1
 
                                     Case "GAVETA_A"
                                         ' GAVETA_A opens drawer 0 and GAVETA_B opens drawer 1.
-                                        iReturn = Fenvalix.AbrirCajonDinero(0)
+                                        iReturn = Fenvalix.AbrirCajonDinero(CyteDexClass.vCajon_1)
                                         If iReturn = 0 Then
                                             sData = ""
                                         End If
 
                                     Case "GAVETA_B"
-                                        iReturn = Fenvalix.AbrirCajonDinero(1)
+                                        iReturn = Fenvalix.AbrirCajonDinero(CyteDexClass.vCajon_2)
                                         If iReturn = 0 Then
                                             sData = ""
                                         End If
