@@ -454,7 +454,7 @@ Partial Public Class CyteDexClass
 
         ' The result is "CYTEDEX.DLL v1.05.591 " followed by the version reported by the native
         ' library.
-        sVersion = "CYTEDEX.DLL v" & CLASS_VERSION_H & "." & CLASS_VERSION_L & "." & CLASS_COUNTRY_CODE _
+        sVersion = CLASS_NAME & " v" & CLASS_VERSION_H & "." & CLASS_VERSION_L & "." & CLASS_COUNTRY_CODE _
                             & " " & sVersionApi
 
     End Sub
