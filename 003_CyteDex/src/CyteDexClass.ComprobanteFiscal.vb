@@ -59,7 +59,7 @@ Partial Public Class CyteDexClass
         ' A nonzero code is returned as is, and no stored result is touched, so the previous
         ' command's values remain.
         AbrirCF = GetLastCommError()
-        If AbrirCF = 0 Then
+        If AbrirCF = SUCCESS Then
             Dim lFieldLength As UInteger
             ' Ten spaces give the library a buffer to fill; Mid then takes only the reported
             ' length.
@@ -77,7 +77,7 @@ Partial Public Class CyteDexClass
             End If
             ' Once the send succeeds the method always returns 0, even if reading or parsing the
             ' reply field failed.
-            AbrirCF = 0
+            AbrirCF = SUCCESS
         End If
 
     End Function
@@ -118,7 +118,7 @@ Partial Public Class CyteDexClass
         Do While GetCommunicationState() = BUSY
         Loop
         ItemCF = GetLastCommError()
-        If ItemCF = 0 Then
+        If ItemCF = SUCCESS Then
             Dim lFieldLength As UInteger
             szData = Space(10)
             ItemCF = GetMessageField(szData, lFieldLength, 1)
@@ -130,7 +130,7 @@ Partial Public Class CyteDexClass
                     Me.pRetornoItemCF.usCantidadItems = 0
                 End Try
             End If
-            ItemCF = 0
+            ItemCF = SUCCESS
         End If
 
     End Function
@@ -152,7 +152,7 @@ Partial Public Class CyteDexClass
         Do While GetCommunicationState() = BUSY
         Loop
         SubtotalCF = GetLastCommError()
-        If SubtotalCF = 0 Then
+        If SubtotalCF = SUCCESS Then
             Dim lFieldLength As UInteger
             ' The buffer is set once here and shared by all thirteen fields below.
             szData = Space(10)
@@ -268,7 +268,7 @@ Partial Public Class CyteDexClass
             End If
             ' Each GetMessageField result overwrites the last one, and all are discarded here, so
             ' a successful send always returns 0.
-            SubtotalCF = 0
+            SubtotalCF = SUCCESS
         End If
 
     End Function
@@ -297,7 +297,7 @@ Partial Public Class CyteDexClass
         Do While GetCommunicationState() = BUSY
         Loop
         DescuentoCF = GetLastCommError()
-        If DescuentoCF = 0 Then
+        If DescuentoCF = SUCCESS Then
             Dim lFieldLength As UInteger
             szData = Space(10)
             DescuentoCF = GetMessageField(szData, lFieldLength, 1)
@@ -308,7 +308,7 @@ Partial Public Class CyteDexClass
                     Me.pRetornoDescuentoCF.uiSubtotalParcial = 0
                 End Try
             End If
-            DescuentoCF = 0
+            DescuentoCF = SUCCESS
         End If
 
     End Function
@@ -340,7 +340,7 @@ Partial Public Class CyteDexClass
         Do While GetCommunicationState() = BUSY
         Loop
         PagoCF = GetLastCommError()
-        If PagoCF = 0 Then
+        If PagoCF = SUCCESS Then
             Dim lFieldLength As UInteger
             szData = Space(10)
             PagoCF = GetMessageField(szData, lFieldLength, 1)
@@ -360,7 +360,7 @@ Partial Public Class CyteDexClass
                     Me.pRetornoPagoCF.uiMontoCambio = 0
                 End Try
             End If
-            PagoCF = 0
+            PagoCF = SUCCESS
         End If
 
     End Function
@@ -380,7 +380,7 @@ Partial Public Class CyteDexClass
         Do While GetCommunicationState() = BUSY
         Loop
         CerrarCF = GetLastCommError()
-        If CerrarCF = 0 Then
+        If CerrarCF = SUCCESS Then
             Dim lFieldLength As UInteger
             szData = Space(10)
             CerrarCF = GetMessageField(szData, lFieldLength, 1)
@@ -400,7 +400,7 @@ Partial Public Class CyteDexClass
                     Me.pRetornoCerrarCF.uiMontoTotal = 0
                 End Try
             End If
-            CerrarCF = 0
+            CerrarCF = SUCCESS
         End If
 
     End Function

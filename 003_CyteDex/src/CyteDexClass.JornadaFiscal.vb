@@ -34,7 +34,7 @@ Partial Public Class CyteDexClass
         ' The reply is read only when the last error code is 0. Any other code is passed back to
         ' the caller unchanged.
         intResult = GetLastCommError()
-        If intResult = 0 Then
+        If intResult = SUCCESS Then
             ' One 20-character buffer is reused for every field. Each value is taken as its first
             ' intLength characters, so text left over from a longer earlier field past that length
             ' is ignored.
@@ -370,7 +370,7 @@ Partial Public Class CyteDexClass
 
             ' Success means only that the exchange had no communication error. A field that failed
             ' to convert shows up in the record as 0 and is not reported here.
-            InformacionJornadaFiscal = 0
+            InformacionJornadaFiscal = SUCCESS
         Else
             InformacionJornadaFiscal = intResult
             Exit Function
@@ -409,7 +409,7 @@ Partial Public Class CyteDexClass
             intResult = GetCommunicationState()
         Loop Until intResult <> BUSY
         intResult = GetLastCommError()
-        If intResult = 0 Then
+        If intResult = SUCCESS Then
             ' Only field 1 is read from the reply. The buffer is 20 spaces, as in
             ' InformacionJornadaFiscal.
             strBuffer = Space(20)
@@ -418,7 +418,7 @@ Partial Public Class CyteDexClass
             ' count that CInt cannot convert raises an exception to the caller instead of
             ' producing a return code.
             If intResult > 0 Then pRetornoIniciarReporte.uiCantidadRegistros = CInt(Mid(strBuffer, 1, intLength))
-            IniciarReporteMfRangoFechas = 0
+            IniciarReporteMfRangoFechas = SUCCESS
         Else
             IniciarReporteMfRangoFechas = intResult
             Exit Function

@@ -47,7 +47,7 @@ Partial Public Class CyteDexClass
         ' The returned code comes from GetLastCommError alone. The AddMessageField results above
         ' are overwritten without being checked.
         uiCodError = GetLastCommError()
-        If uiCodError = 0 Then
+        If uiCodError = SUCCESS Then
 
 
             sCadena = Space(20)
@@ -67,7 +67,7 @@ Partial Public Class CyteDexClass
 
 
             ' CUALQUIER OTRO ERROR DEBE SER INDICADO AL USUARIO EN CADA BLOQUE APPLICATION DE LA RUTINA CALLER
-            uiCodError = 0
+            uiCodError = SUCCESS
 
         End If
 
@@ -103,7 +103,7 @@ Partial Public Class CyteDexClass
 
         uiCodError = GetLastCommError()
         ' On a communication error no header field is touched, and that error code is returned.
-        If uiCodError = 0 Then
+        If uiCodError = SUCCESS Then
             ' Each document starts from an empty record, so nothing is kept from the previous one.
             pRetornoDatosMaestroTransacciones = New stRetornoDatosMaestroTransacciones
 
@@ -286,7 +286,7 @@ Partial Public Class CyteDexClass
             ' SE SUGIERE CREAR UNA ESTRUCTURA PARA MANEJAR GLOBALMENTE LAS RESPUESTAS DE LAS FUNCIONES
 
 
-            uiCodError = 0
+            uiCodError = SUCCESS
 
         End If
 
@@ -320,7 +320,7 @@ Partial Public Class CyteDexClass
 
         uiCodError = GetLastCommError()
         ' Nothing below runs unless the last exchange reported code 0.
-        If uiCodError = 0 Then
+        If uiCodError = SUCCESS Then
 
             sCadena = Space(150)
             uiCodError = GetMessageField(sCadena, uiTamCampo, 1)
@@ -366,7 +366,7 @@ Partial Public Class CyteDexClass
 
             ' This discards the GetMessageField codes, so a received reply always returns 0, even
             ' when fields are empty or fail to parse.
-            uiCodError = 0
+            uiCodError = SUCCESS
 
         End If
 
@@ -439,7 +439,7 @@ Partial Public Class CyteDexClass
         Loop While uiCodError = BUSY
 
         uiCodError = GetLastCommError()
-        If uiCodError = 0 Then
+        If uiCodError = SUCCESS Then
             sCadena = Space(150)
             uiCodError = GetMessageField(sCadena, uiTamCampo, 1)
             If uiTamCampo > 0 Then
@@ -609,7 +609,7 @@ Partial Public Class CyteDexClass
             ' LOS DATOS DE RESPUESTA SE CONSULTAN CON LA FUNCION GetMessageField
             ' SE SUGIERE CREAR UNA ESTRUCTURA PARA MANEJAR GLOBALMENTE LAS RESPUESTAS DE LAS FUNCIONES
 
-            uiCodError = 0
+            uiCodError = SUCCESS
 
         End If
 

@@ -46,7 +46,7 @@ Partial Public Class CyteDexClass
         ulRetVal = GetLastCommError()
         ' Fields are parsed only when the last communication error is 0. Otherwise that error code
         ' is returned and the stored record is left exactly as it was.
-        If ulRetVal = 0 Then
+        If ulRetVal = SUCCESS Then
 
             ' sTemp is reused as the buffer for every field below. Each parse keeps only the first
             ' ulFieldLength characters, so leftover characters from a longer earlier field never
@@ -453,7 +453,7 @@ Partial Public Class CyteDexClass
 
             ' This reset discards the last GetMessageField result, so success means "communication
             ' error 0", even when some fields were missing or fell back to 0.
-            ulRetVal = 0
+            ulRetVal = SUCCESS
 
         End If
         ' This is either the nonzero communication error from GetLastCommError, or 0 after all
@@ -541,7 +541,7 @@ Partial Public Class CyteDexClass
         ulRetVal = GetLastCommError()
         ' On a nonzero communication error the stored record count is left untouched and the error
         ' code is returned.
-        If ulRetVal = 0 Then
+        If ulRetVal = SUCCESS Then
 
             'Obtener cantidad de registros
             '-----------------------------------------------------------------
@@ -562,7 +562,7 @@ Partial Public Class CyteDexClass
 
             ' Reset so that the result of GetMessageField is never returned. A caller only ever
             ' sees 0 or a communication error.
-            ulRetVal = 0
+            ulRetVal = SUCCESS
 
         End If
         ' A return of 0 does not show that the count was parsed. Read uiCantidadRegistros with the

@@ -28,7 +28,7 @@ Partial Public Class CyteDexClass
             n = GetCommunicationState()
         Loop While (n = BUSY)
         n = GetLastCommError()
-        If (n = 0) Then
+        If (n = SUCCESS) Then
             ' One 150-character buffer is reused for every field, so each read must be cut with
             ' Mid to its own nW.
             sRet = Space(150)
@@ -179,7 +179,7 @@ Partial Public Class CyteDexClass
             pRetornoDatosMaestroTransacciones.sSerialReferencia = Mid(sRet, 1, nW)
             ' Reset so the caller sees only the communication result, not the status of the last
             ' field read.
-            n = 0
+            n = SUCCESS
         End If
 
 
@@ -247,7 +247,7 @@ Partial Public Class CyteDexClass
             n = GetCommunicationState()
         Loop While (n = BUSY)
         n = GetLastCommError()
-        If (n = 0) Then
+        If (n = SUCCESS) Then
             ' The 10-character buffer limits the document number read here to 10 digits.
             sRet = Space(10)
             n = GetMessageField(sRet, nW, 1)
@@ -260,7 +260,7 @@ Partial Public Class CyteDexClass
             End If
             ' Reset so a parse result never replaces the communication status returned to the
             ' caller.
-            n = 0
+            n = SUCCESS
         End If
 
 
@@ -285,7 +285,7 @@ Partial Public Class CyteDexClass
             n = GetCommunicationState()
         Loop While (n = BUSY)
         n = GetLastCommError()
-        If (n = 0) Then
+        If (n = SUCCESS) Then
             sRet = Space(10)
             n = GetMessageField(sRet, nW, 1)
             If (n > 0) Then
@@ -296,7 +296,7 @@ Partial Public Class CyteDexClass
                 End Try
             End If
             ' The returned value reflects only GetLastCommError, as in CerrarCNF.
-            n = 0
+            n = SUCCESS
         End If
 
 

@@ -37,7 +37,7 @@ Partial Public Class CyteDexClass
         ' From here on, lRet is the link's error code; only 0 lets the reply be parsed.
         lRet = GetLastCommError()
 
-        If lRet = 0 Then
+        If lRet = SUCCESS Then
 
             szAnswer = Space(20)
             lRet = GetMessageField(szAnswer, lAnswerLen, 1)
@@ -55,7 +55,7 @@ Partial Public Class CyteDexClass
 
             ' Success is reported once the link had no error, even if reading the answer field
             ' returned nonzero.
-            lRet = 0
+            lRet = SUCCESS
 
         End If
 
@@ -95,7 +95,7 @@ Partial Public Class CyteDexClass
 
         lRet = GetLastCommError()
 
-        If lRet = 0 Then
+        If lRet = SUCCESS Then
 
             szAnswer = Space(20)
             lRet = GetMessageField(szAnswer, lAnswerLen, 1)
@@ -108,7 +108,7 @@ Partial Public Class CyteDexClass
                 End Try
             End If
 
-            lRet = 0
+            lRet = SUCCESS
 
         End If
 
@@ -142,7 +142,7 @@ Partial Public Class CyteDexClass
 
         lRet = GetLastCommError()
 
-        If lRet = 0 Then
+        If lRet = SUCCESS Then
 
             ' This one buffer is reused for all 21 fields, and each read takes only its first
             ' lAnswerLen characters.
@@ -313,7 +313,7 @@ Partial Public Class CyteDexClass
 
             ' Returns 0 whenever the link had no error, whatever the individual field reads
             ' returned.
-            lRet = 0
+            lRet = SUCCESS
 
         End If
 
@@ -377,7 +377,7 @@ Partial Public Class CyteDexClass
 
         lRet = GetLastCommError()
 
-        If lRet = 0 Then
+        If lRet = SUCCESS Then
 
             szAnswer = Space(20)
             lRet = GetMessageField(szAnswer, lAnswerLen, 1)
@@ -390,7 +390,7 @@ Partial Public Class CyteDexClass
                 End Try
             End If
 
-            lRet = 0
+            lRet = SUCCESS
 
         End If
 
@@ -428,7 +428,7 @@ Partial Public Class CyteDexClass
 
         lRet = GetLastCommError()
 
-        If lRet = 0 Then
+        If lRet = SUCCESS Then
 
             szAnswer = Space(20)
             lRet = GetMessageField(szAnswer, lAnswerLen, 1)
@@ -441,7 +441,7 @@ Partial Public Class CyteDexClass
                 End Try
             End If
 
-            lRet = 0
+            lRet = SUCCESS
 
         End If
 

@@ -39,7 +39,7 @@ Partial Public Class CyteDexClass
         ' Only a result of 0 lets the reply be parsed. Any other value is returned unchanged.
         Respuesta = GetLastCommError()
 
-        If Respuesta = 0 Then
+        If Respuesta = SUCCESS Then
 
             ' A 20-character buffer is passed to GetMessageField, and lLength receives the length
             ' actually used. Mid keeps just that prefix, so a reply "37" gives lLength 2 and the
@@ -54,7 +54,7 @@ Partial Public Class CyteDexClass
 
             ' GetMessageField returns positive values on success, so the result is reset to report
             ' success to the caller.
-            Respuesta = 0
+            Respuesta = SUCCESS
 
         End If
 
@@ -80,7 +80,7 @@ Partial Public Class CyteDexClass
 
         Respuesta = GetLastCommError()
 
-        If Respuesta = 0 Then
+        If Respuesta = SUCCESS Then
 
             ' This one buffer and lLength are reused for every field below, and each read replaces
             ' the previous contents.
@@ -454,7 +454,7 @@ Partial Public Class CyteDexClass
 
             '------------------------------------------------------------------
 
-            Respuesta = 0
+            Respuesta = SUCCESS
 
         End If
 
