@@ -45,18 +45,17 @@ namespace ConsoleApplication1
 
             // The 14-byte serial ends at 145.
             Array.Copy(buf, 132 + offset, OpenDocSerialFiscalReferencia, 0, 14);
-            String a = Encoding.ASCII.GetString(OpenDocSerialFiscalReferencia);
 
             // hora
             valor32 = BitConverter.ToUInt16(buf, 146 + offset);
 
             valor32 = BitConverter.ToUInt32(buf, 148 + offset);
             // The document date is at 148, converted the same way as the other packed dates.
-            OpenDocFechaDocuemento = AndesUtiles.TacoFechaConvert(valor32);
+            OpenDocFechaDocumento = AndesUtiles.TacoFechaConvert(valor32);
 
 
             valor32 = BitConverter.ToUInt32(buf, 152 + offset);
-            OpenDocNumerodocumento = valor32;
+            OpenDocNumeroDocumento = valor32;
 
             valor32 = BitConverter.ToUInt32(buf, 156+offset);
             DocVarsNumeroDocumento = valor32;
@@ -77,7 +76,7 @@ namespace ConsoleApplication1
             ValorPago = valordouble;
 
             valordouble = BitConverter.ToDouble(buf, 184 + offset);
-            SalgoPago = valordouble;
+            SaldoPago = valordouble;
 
             valordouble = BitConverter.ToDouble(buf, 192 + offset);
             DiscPorc = valordouble;
@@ -193,8 +192,8 @@ namespace ConsoleApplication1
             temp.AppendLine("Numero Factura Referencia\t=" + OpenDocNumeroFacturaReferencia.ToString());
             temp.AppendLine("Fecha Factura Referencia\t=" + OpenDocFechaFacturaReferencia.ToString());
             temp.AppendLine("Serial Fiscal\t\t\t=" + Encoding.ASCII.GetString(OpenDocSerialFiscalReferencia).Replace("\0", ""));
-            temp.AppendLine("OpenDoc Fecha Documento\t\t=" + OpenDocFechaDocuemento.ToString());
-            temp.AppendLine("OpenDoc Numero Documento\t=" + OpenDocNumerodocumento.ToString());
+            temp.AppendLine("OpenDoc Fecha Documento\t\t=" + OpenDocFechaDocumento.ToString());
+            temp.AppendLine("OpenDoc Numero Documento\t=" + OpenDocNumeroDocumento.ToString());
             temp.AppendLine("DocVars Numero Documento\t=" + DocVarsNumeroDocumento.ToString());
             temp.AppendLine("DocVars Fecha Documento\t\t=" + DocVarsFechaDocumento.ToString());
             temp.AppendLine("DocVars Numero Items Documento\t=" + DocVarsNumeroItemsDocumento.ToString());
@@ -258,14 +257,14 @@ namespace ConsoleApplication1
         private UInt32 OpenDocNumeroFacturaReferencia;
         public DateTime OpenDocFechaFacturaReferencia;
         private byte[] OpenDocSerialFiscalReferencia = new byte[14];
-        private DateTime OpenDocFechaDocuemento;
-        private UInt32 OpenDocNumerodocumento;
+        private DateTime OpenDocFechaDocumento;
+        private UInt32 OpenDocNumeroDocumento;
         private UInt32 DocVarsNumeroDocumento;
         private DateTime DocVarsFechaDocumento;
         private UInt32 DocVarsNumeroItemsDocumento;
         private byte FormaPago;
         private double ValorPago;
-        private double SalgoPago;
+        private double SaldoPago;
         private double DiscPorc;
         private double DiscValue;
         private Byte ResDocRegcode;
