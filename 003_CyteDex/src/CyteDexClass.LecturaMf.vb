@@ -1,5 +1,3 @@
-Imports System.Xml.XPath
-
 Partial Public Class CyteDexClass
 
 #Region "Declaraciones privadas"

@@ -1,5 +1,4 @@
 Imports System
-Imports System.Runtime.InteropServices
 
 
 Partial Public Class CyteDexClass

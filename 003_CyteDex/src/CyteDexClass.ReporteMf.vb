@@ -1,6 +1,3 @@
-Imports System.IO.Ports
-Imports Microsoft.VisualBasic.FileIO
-
 Partial Public Class CyteDexClass
 
 #Region "VARIABLES PUBLICAS"
