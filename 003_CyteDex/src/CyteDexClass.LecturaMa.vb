@@ -2,8 +2,6 @@ Option Strict Off
 Option Explicit On
 
 Imports System
-Imports System.IO.Ports
-Imports System.Math
 
 Partial Public Class CyteDexClass
 
@@ -18,7 +16,7 @@ Partial Public Class CyteDexClass
         Dim uiTamCampo As UInteger
         Dim uiCodError As UInteger
         Dim sCadena As String
-        Dim Err As Exception
+        Dim exError As Exception
 
         ' Every command is built fresh: clear the message, add the command character, then add the
         ' parameters in order.
@@ -57,7 +55,7 @@ Partial Public Class CyteDexClass
                     ' CInt rounds text with decimals instead of failing: "2.5" gives 2 and "3.5"
                     ' gives 4.
                     pRetornoIniciarReporte.uiCantidadRegistros = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoIniciarReporte.uiCantidadRegistros = 0
                 End Try
             End If
@@ -87,7 +85,7 @@ Partial Public Class CyteDexClass
         Dim uiTamCampo As UInteger
         Dim uiCodError As UInteger
         Dim sCadena As String
-        Dim Err As Exception
+        Dim exError As Exception
 
         PurgeMessage()
 
@@ -119,7 +117,7 @@ Partial Public Class CyteDexClass
                     ' "40000"), throws and is caught, leaving 0. The CInt fields behave the same
                     ' outside the Integer range.
                     pRetornoDatosMaestroTransacciones.usTipoDocumento = CShort(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.usTipoDocumento = 0
                 End Try
             End If
@@ -128,7 +126,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiNumeroDocumento = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiNumeroDocumento = 0
                 End Try
             End If
@@ -150,7 +148,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.usDvComprador = CShort(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.usDvComprador = 0
                 End Try
             End If
@@ -165,7 +163,7 @@ Partial Public Class CyteDexClass
                     ' Fields 8 to 16 are the exempt amount followed by a sale and tax pair for
                     ' each of rates 1 to 4. The order here must match the reply order.
                     pRetornoDatosMaestroTransacciones.uiMontoExento = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoExento = 0
                 End Try
             End If
@@ -174,7 +172,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoVenta1 = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoVenta1 = 0
                 End Try
             End If
@@ -182,7 +180,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoImpuesto1 = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoImpuesto1 = 0
                 End Try
             End If
@@ -191,7 +189,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoVenta2 = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoVenta2 = 0
                 End Try
             End If
@@ -199,7 +197,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoImpuesto2 = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoImpuesto2 = 0
                 End Try
             End If
@@ -208,7 +206,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoVenta3 = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoVenta3 = 0
                 End Try
             End If
@@ -216,7 +214,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoImpuesto3 = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoImpuesto3 = 0
                 End Try
             End If
@@ -225,7 +223,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoVenta4 = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoVenta4 = 0
                 End Try
             End If
@@ -233,7 +231,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoImpuesto4 = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoImpuesto4 = 0
                 End Try
             End If
@@ -242,7 +240,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoDescuento = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoDescuento = 0
                 End Try
             End If
@@ -251,7 +249,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.usCantidadItems = CShort(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.usCantidadItems = 0
                 End Try
             End If
@@ -260,7 +258,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.bIndicadorAnulacion = Mid(sCadena, 1, uiTamCampo)
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.bIndicadorAnulacion = 0
                 End Try
             End If
@@ -273,7 +271,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiNumeroDocumentoReferencia = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiNumeroDocumentoReferencia = 0
                 End Try
             End If
@@ -304,7 +302,7 @@ Partial Public Class CyteDexClass
         Dim uiTamCampo As UInteger
         Dim uiCodError As UInteger
         Dim sCadena As String
-        Dim Err As Exception
+        Dim exError As Exception
 
         PurgeMessage()
 
@@ -329,7 +327,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosDetalleTransacciones.usTipo = CShort(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosDetalleTransacciones.usTipo = 0
                 End Try
             End If
@@ -342,7 +340,7 @@ Partial Public Class CyteDexClass
                 Try
                     pRetornoDatosDetalleTransacciones.uiCantidad = CInt(Mid(sCadena, 1, uiTamCampo))
 
-                Catch Err
+                Catch exError
                     pRetornoDatosDetalleTransacciones.uiCantidad = 0
                 End Try
             End If
@@ -355,7 +353,7 @@ Partial Public Class CyteDexClass
                 Try
                     pRetornoDatosDetalleTransacciones.uiPrecio = CInt(Mid(sCadena, 1, uiTamCampo))
 
-                Catch Err
+                Catch exError
                     pRetornoDatosDetalleTransacciones.uiPrecio = 0
                 End Try
             End If
@@ -413,7 +411,7 @@ Partial Public Class CyteDexClass
         Dim uiTamCampo As UInteger
         Dim uiCodError As UInteger
         Dim sCadena As String
-        Dim Err As Exception
+        Dim exError As Exception
 
         PurgeMessage()
 
@@ -445,7 +443,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.usTipoDocumento = CShort(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.usTipoDocumento = 0
                 End Try
             End If
@@ -454,7 +452,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiNumeroDocumento = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiNumeroDocumento = 0
                 End Try
             End If
@@ -475,7 +473,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.usDvComprador = CShort(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.usDvComprador = 0
                 End Try
             End If
@@ -488,7 +486,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoExento = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoExento = 0
                 End Try
             End If
@@ -497,7 +495,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoVenta1 = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoVenta1 = 0
                 End Try
             End If
@@ -505,7 +503,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoImpuesto1 = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoImpuesto1 = 0
                 End Try
             End If
@@ -514,7 +512,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoVenta2 = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoVenta2 = 0
                 End Try
             End If
@@ -522,7 +520,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoImpuesto2 = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoImpuesto2 = 0
                 End Try
             End If
@@ -531,7 +529,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoVenta3 = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoVenta3 = 0
                 End Try
             End If
@@ -539,7 +537,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoImpuesto3 = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoImpuesto3 = 0
                 End Try
             End If
@@ -548,7 +546,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoVenta4 = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoVenta4 = 0
                 End Try
             End If
@@ -556,7 +554,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoImpuesto4 = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoImpuesto4 = 0
                 End Try
             End If
@@ -566,7 +564,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiMontoDescuento = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiMontoDescuento = 0
                 End Try
             End If
@@ -575,7 +573,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.usCantidadItems = CShort(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.usCantidadItems = 0
                 End Try
             End If
@@ -586,7 +584,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.bIndicadorAnulacion = Mid(sCadena, 1, uiTamCampo)
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.bIndicadorAnulacion = 0
                 End Try
             End If
@@ -597,7 +595,7 @@ Partial Public Class CyteDexClass
             If uiTamCampo > 0 Then
                 Try
                     pRetornoDatosMaestroTransacciones.uiNumeroDocumentoReferencia = CInt(Mid(sCadena, 1, uiTamCampo))
-                Catch Err
+                Catch exError
                     pRetornoDatosMaestroTransacciones.uiNumeroDocumentoReferencia = 0
                 End Try
             End If
