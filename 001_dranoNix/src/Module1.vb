@@ -21,8 +21,6 @@ Module Module1
     ''' </summary>
     Private sRuta As String
 
-    Private Declare Function CheckRegistryKeyExistance Lib "fenvalix2fpi.dll" (ByRef szVersion As String) As Boolean
-
     ''' <summary>
     ''' One printer connection serves the whole run. Each answer is read from the matching Retorno
     ''' property right after its call, and only when that call returned 0.
