@@ -55,14 +55,14 @@ Module Module1
             ' back to config.dat.
             If args.Length = 3 Then
                 Console.WriteLine("Arguments: " & args(1) & " " & args(2))
-                sData = Microsoft.VisualBasic.Trim(args(1).ToString).ToUpper
+                sData = Microsoft.VisualBasic.Trim(args(1)).ToUpper
                 ' A value that does not start with COM is ignored and the port stays empty. The
                 ' same applies to an input file that does not end in .TXT. Both values are
                 ' uppercased, so the answer file name comes out uppercase too.
                 If Mid(sData, 1, 3) = "COM" Then
                     sPort = sData
                 End If
-                sData = Microsoft.VisualBasic.Trim(args(2).ToString).ToUpper
+                sData = Microsoft.VisualBasic.Trim(args(2)).ToUpper
                 If Microsoft.VisualBasic.Right(sData, 4) = ".TXT" Then
                     sInFile = sData
                 End If

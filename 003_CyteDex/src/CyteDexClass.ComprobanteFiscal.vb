@@ -443,19 +443,19 @@ Partial Public Class CyteDexClass
                 ' Index 5 gives six elements: ESC, attribute, type, width, height and then the
                 ' text.
                 Dim szTemp(5) As String
-                szTemp(0) = Chr(27).ToString()
+                szTemp(0) = Chr(27)
                 ' Chr maps codes above 127 through the current ANSI code page, so 128 may not
                 ' become the single byte 128.
-                szTemp(1) = Chr(bAtributo).ToString()
-                szTemp(2) = Chr(bTipo).ToString()
-                szTemp(3) = Chr(bAncho).ToString()
-                szTemp(4) = Chr(bAlto).ToString()
+                szTemp(1) = Chr(bAtributo)
+                szTemp(2) = Chr(bTipo)
+                szTemp(3) = Chr(bAncho)
+                szTemp(4) = Chr(bAlto)
                 szTemp(5) = sLinea
                 sLinea = String.Concat(szTemp)
             Else
                 ' Any other nonzero attribute adds only ESC and the attribute, e.g. "TOTAL"
                 ' becomes 7 characters.
-                sLinea = String.Concat(Chr(27).ToString(), Chr(bAtributo).ToString(), sLinea)
+                sLinea = String.Concat(Chr(27), Chr(bAtributo), sLinea)
             End If
 
         End If
